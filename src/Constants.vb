@@ -1,0 +1,8 @@
+Friend Class Constants
+
+    ''' <summary>
+    ''' The private constructor prevents instances from being created.
+    ''' </summary>
+    Private Sub New()
+    End Sub
+End Class
