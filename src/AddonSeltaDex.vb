@@ -42,7 +42,7 @@ Public Class AddonSeltaDex
 
     Public ReadOnly Property Enabled As Boolean Implements IDesktopAddonModule.Enabled
         Get
-            Dim version As New Version(My.Application.Info.Version)
+            Dim version As New Version(My.Application.Info.Version.ToString)
             Dim minVer As New Version(6, 1, 3, 2)
 
             If minVer > version Then
@@ -73,7 +73,7 @@ Public Class AddonSeltaDex
         Get
             ' A new list is built on each read, and callers get a read-only wrapper around it.
             Dim lst As New List(Of Guid)
-            lst.Add(New Guid("ebb6c3f6-1decf-4b6a-9879-b8696bcb1ce1"))
+            lst.Add(New Guid("ebb6c3f6-1dec-4b6a-9879-b8696bcb1ce1"))
             lst.Add(New Guid("fc77f01f-4bad-4179-8b26-61c6ca53db4a"))
             lst.Add(New Guid("f86e77df-0fef-44c3-a12c-1d175d96fd18"))
             lst.Add(New Guid("a5e510c9-74ba-4631-88dc-6a88a15eada4"))
@@ -85,7 +85,7 @@ Public Class AddonSeltaDex
         Get
             Dim cfg As New ModuleConfiguration
             ' This value must match the first entry in Modules.
-            cfg.Add("module", "ebb6c3f6-1decf-4b6a-9879-b8696bcb1ce1")
+            cfg.Add("module", "ebb6c3f6-1dec-4b6a-9879-b8696bcb1ce1")
             Return cfg
         End Get
     End Property

@@ -17,6 +17,22 @@ Public Class ColorLookUpTableItem
     Private _GRange As Integer
     Private _BRange As Integer
 
+    ''' <summary>
+    ''' numberOfItems bands of width 1 / numberOfItems, one band when it is 0. The ranges are the
+    ''' signed steps per channel from startColor to endColor.
+    ''' </summary>
+    Friend Sub New(min As Double, max As Double, numberOfItems As Integer, startColor As Color, endColor As Color)
+        _min = min
+        _max = max
+        _numberOfItems = numberOfItems
+        _factor = 1 / Math.Max(numberOfItems, 1)
+        _startColor = startColor
+        _endColor = endColor
+        _RRange = CInt(endColor.R) - startColor.R
+        _GRange = CInt(endColor.G) - startColor.G
+        _BRange = CInt(endColor.B) - startColor.B
+    End Sub
+
     Friend Function TryGetColorForValue(value As Double, checkMin As Boolean, checkMax As Boolean, ByRef color As Color) As Boolean
         ' A zero-width range returns the start colour for any value, even before the range
         ' check.

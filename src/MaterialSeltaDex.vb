@@ -71,7 +71,7 @@ Friend Class MaterialSeltaDex
             If str = Constants.GEOM_STATUS_OK OrElse str = Constants.GEOM_STATUS_CONNECTED Then
                 _hasBrokenGeometry = False
             Else
-                _hasBrokenGeometry = False
+                _hasBrokenGeometry = True
             End If
         Else
             _hasBrokenGeometry = False

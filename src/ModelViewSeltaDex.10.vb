@@ -227,6 +227,7 @@ Partial Public Class ModelViewSeltaDex
         CType(_usernameInput, RibbonToolBase).BeginGroup = True
         CType(_usernameInput, RibbonToolBase).ToolTipText = "Input the SeltaDex username"
         _usernameInput.InitialWidth = 300
+        OptimiWebServiceAPI.TryGetSettings(_username, _password)
         ' A stored username is shown when there is one. Otherwise the placeholder is written as
         ' real text in the box, not as a hint, so it is what the box holds until the user changes
         ' it.
@@ -249,6 +250,8 @@ Partial Public Class ModelViewSeltaDex
         End If
 
         group.Tools.Add(_passwordInput)
+        _showPasswordChars = New RibbonCheckBox("ShowPassword", "Show password")
+        group.Tools.Add(_showPasswordChars)
 
         _buttonLogin = New RibbonButton("Login", "Login", RibbonButtonSize.Large, False, My.Resources.login_icon)
         CType(_buttonLogin, RibbonToolBase).ToolTipText = "Login to the 1ClickLCA portal"

@@ -32,13 +32,13 @@ Partial Public Class ModelViewSeltaDex
         _qtyOptions.BeginGroup = True
         group.Tools.Add(_qtyOptions)
 
-        configureButton = New RibbonButton(LookupString(3268), LookupString(76), RibbonButtonSize.Large, False, GetSmallIconResource())
+        configureButton = New RibbonButton(LookupString(3268), LookupString(76), RibbonButtonSize.Large, False, My.Resources.Small64)
         ' Starts a new section after the data-source switch.
         configureButton.BeginGroup = True
         configureButton.ToolTipText = LookupString(3306)
         group.Tools.Add(configureButton)
 
-        configureButton = New RibbonButton(LookupString(3500), LookupString(3532), RibbonButtonSize.Large, False, GetQuestionIconResource())
+        configureButton = New RibbonButton(LookupString(3500), LookupString(3532), RibbonButtonSize.Large, False, My.Resources.Question32)
         configureButton.ToolTipText = LookupString(3554)
         group.Tools.Add(configureButton)
         ' The first group is registered only once all its tools are in it.
@@ -52,7 +52,7 @@ Partial Public Class ModelViewSeltaDex
         group.Tools.Add(configureButton)
 
         Dim ribbonMenuItem As RibbonMenuItem
-        configureButton = New RibbonButton("Scopeonline_export", "Scope Online", RibbonButtonSize.Large, True, GetVisualizeIconResource())
+        configureButton = New RibbonButton("Scopeonline_export", "Scope Online", RibbonButtonSize.Large, True, My.Resources.visualize_smooth_32x32)
         configureButton.ToolTipText = "Connect simplebim with Scope Online to track your project or help organizations reduce their emissions and offer their customers net-zero emissions goods and services. You can sign up for a Scope Online subscription here"
         configureButton.Enabled = True
         ribbonMenuItem = New RibbonMenuItem("Activate_scope_online", "Export data", False)
@@ -135,7 +135,7 @@ Partial Public Class ModelViewSeltaDex
         configureButton.MenuItems.Add(configuredProperty)
         group.Tools.Add(configureButton)
 
-        _ghostToggleButton = New RibbonToggleButton("Ghost_settings", "Ghost", "Change the transparency of the unselected elements.", RibbonButtonSize.Large, My.Resources.ghost_smooth_32x32, GetGhostIconResource(), True)
+        _ghostToggleButton = New RibbonToggleButton("Ghost_settings", "Ghost", "Change the transparency of the unselected elements.", RibbonButtonSize.Large, My.Resources.ghost_smooth_32x32, My.Resources.ghost_with_eyes_32x32, True)
         _ghostToggleButton.ToolTipText = "Make unselected elements partially transparent or adjust the level of transparency."
         group.Tools.Add(_ghostToggleButton)
 

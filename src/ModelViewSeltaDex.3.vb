@@ -188,7 +188,7 @@ Partial Public Class ModelViewSeltaDex
 
 #End Region
 
-    Private Sub ModelViewSeltaDex_ModelReloaded(source As ModelView, e As ModelViewReloadEventArgs)
+    Private Sub ModelViewSeltaDex_ModelReloaded(source As ModelView, e As ModelViewReloadEventArgs) Handles MyBase.ModelReloaded
         ' A reload can replace the cube, so the results classification is looked up or created
         ' again.
         Me.GetOrAddResultsClassification()

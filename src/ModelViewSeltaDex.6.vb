@@ -213,7 +213,7 @@ Partial Public Class ModelViewSeltaDex
             .AddExtension = True
             .Title = "Select save location for excel file"
             ' Example: model "Tower.ifc" suggests "Tower_ModelView.xlsx".
-            .FileName = String.Concat(DirectCast(RemoveFileExtension(GetModelName(_modelPlayer.ActiveModel)), String), "_ModelView.xlsx")
+            .FileName = String.Concat(DirectCast(StripFileExtension(GetModelName(_modelPlayer.ActiveModel)), String), "_ModelView.xlsx")
             .DefaultExt = "xlsx"
             .Filter = "Excel files (*.xlsx)|*.xlsx"
         End With

@@ -16,14 +16,6 @@ Partial Public Class ModelViewSeltaDex
 
 #Region "Input textboxes"
 
-
-  ''' <summary>
-  ''' Shared, so every instance of this module reads the same login text boxes.
-  ''' </summary>
-  Private Shared Property _usernameInput As RibbonTextBox
-
-  Private Shared Property _passwordInput As RibbonTextBox
-
 #End Region
 
 #Region "Login"

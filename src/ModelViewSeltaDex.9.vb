@@ -206,6 +206,17 @@ Partial Public Class ModelViewSeltaDex
 
     End Sub
 
+    Private Function MaterialHasThickness(res As MaterialResult) As Boolean
+        Return res.HasThickness
+    End Function
+
+    ''' <summary>
+    ''' The description of a result group is the material's full name.
+    ''' </summary>
+    Private Function GetMaterialFullName(res As MaterialResult) As String
+        Return res.FullName
+    End Function
+
     ''' <summary>
     ''' An empty cell gives an empty string, never Nothing.
     ''' </summary>

@@ -20,6 +20,11 @@ Friend Class OptimiWebServiceAPI
 
 #Region "Paths"
 
+    ''' <summary>
+    ''' Names the add-on's folder under the temporary folder.
+    ''' </summary>
+    Friend Const OneClickAppId As String = "SeltaDex"
+
     Private Shared m_apiUrlBase As String
     Private Shared m_apiUrlLogin As String
 

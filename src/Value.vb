@@ -12,6 +12,10 @@ Public Class Value
 
     Private _cell As Cell
 
+    Public Sub New(cell As Cell)
+        _cell = cell
+    End Sub
+
     ''' <summary>
     ''' Only a missing cell counts as empty. A cell whose value has an unhandled type is not empty
     ''' here, though the getters below still turn it into "-" or Double.MinValue.
