@@ -38,6 +38,8 @@ namespace SeltaDexWebService
         readonly Dictionary<string, string[]> factors = new Dictionary<string, string[]>(StringComparer.OrdinalIgnoreCase);
         readonly ConcurrentDictionary<string, bool> tokens = new ConcurrentDictionary<string, bool>();
         readonly ConcurrentDictionary<string, IWorkbook> models = new ConcurrentDictionary<string, IWorkbook>();
+        /// <summary>The form fields of each upload, by file token: what the service received.</summary>
+        public readonly ConcurrentDictionary<string, Dictionary<string, string>> Received = new ConcurrentDictionary<string, Dictionary<string, string>>();
 
         public static Server Start(int port)
         {
@@ -128,7 +130,9 @@ namespace SeltaDexWebService
                 return;
             }
             // Trimmed: the client ends each field value with a CRLF before the next delimiter's CRLF.
-            models[Encoding.UTF8.GetString(token).Trim()] = wb;
+            var key = Encoding.UTF8.GetString(token).Trim();
+            models[key] = wb;
+            Received[key] = parts.Where(p => p.Key != "file").ToDictionary(p => p.Key, p => Encoding.UTF8.GetString(p.Value).Trim());
             Send(c, 200, "text/plain", Guid.NewGuid().ToString());
         }
 
