@@ -82,7 +82,11 @@ namespace Datacubist.simplebim.Developer.Core.DataCube.Identification
     }
 
     public class IdentityList : List<IdentityBase> { public bool Contains(string key) => this.Any(i => i.Key == key); }
-    public class ClassificationList : List<ClassificationBase> { public bool Contains(string key) => this.Any(c => c.Key == key); }
+    public class ClassificationList : List<ClassificationBase>
+    {
+        public bool Contains(string key) => this.Any(c => c.Key == key);
+        public new void Add(ClassificationBase classification) { if (!Contains(classification)) base.Add(classification); }
+    }
 }
 
 namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues
