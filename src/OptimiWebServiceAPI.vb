@@ -164,6 +164,12 @@ Friend Class OptimiWebServiceAPI
 
                         'Not Authorized to do API
                         Dim result As Integer = CInt(fail.StatusCode)
+                        Select Case result
+                            Case CInt(HttpStatusCode.Forbidden)
+                                url = settings.failedLoginUrl
+                            Case 402
+                                url = settings.noLicenseUrl
+                        End Select
                         Dim errorStream As Stream = fail.GetResponseStream()
                         Dim reader As New StreamReader(errorStream)
                         Dim strJson As String = reader.ReadToEnd()
@@ -308,7 +314,7 @@ Friend Class OptimiWebServiceAPI
 
         Dim response As WebResponse = Nothing
         Dim success As Boolean = False
-        ' Stays at Integer.MinValue when GetResponse throws, so the dialog then shows
+        ' Stays at Integer.MinValue when no HTTP response arrives, so the dialog then shows
         ' "-2147483648" instead of an HTTP code.
         Dim httpError As Integer = Integer.MinValue
 
@@ -325,6 +331,9 @@ Friend Class OptimiWebServiceAPI
                 httpError = CInt(DirectCast(response, HttpWebResponse).StatusCode)
             End If
         Catch e As Exception    'Dont throw an error just return as if the operation didnt work
+            If TypeOf e Is WebException AndAlso TypeOf DirectCast(e, WebException).Response Is HttpWebResponse Then
+                httpError = CInt(DirectCast(DirectCast(e, WebException).Response, HttpWebResponse).StatusCode)
+            End If
 
             If Not response Is Nothing Then
                 response.Close()

@@ -35,17 +35,22 @@ Friend Class Opened
         Return m.Invoke(View, args)
     End Function
 
+    ''' <summary>
+    ''' A private field of the module (a WithEvents field is a property).
+    ''' </summary>
     Friend Property Field(name As String) As Object
         Get
-            Return FieldInfo(name).GetValue(View)
+            Dim m = Member(name)
+            Return If(TypeOf m Is FieldInfo, DirectCast(m, FieldInfo).GetValue(View), DirectCast(m, PropertyInfo).GetValue(View))
         End Get
         Set(value As Object)
-            FieldInfo(name).SetValue(View, value)
+            Dim m = Member(name)
+            If TypeOf m Is FieldInfo Then DirectCast(m, FieldInfo).SetValue(View, value) Else DirectCast(m, PropertyInfo).SetValue(View, value)
         End Set
     End Property
 
-    Private Shared Function FieldInfo(name As String) As FieldInfo
-        Return GetType(ModelViewSeltaDex).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static)
+    Private Shared Function Member(name As String) As MemberInfo
+        Return GetType(ModelViewSeltaDex).GetMember(name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static)(0)
     End Function
 
     Friend Function Row(reference As String) As RowView
@@ -108,17 +113,17 @@ End Class
 
 Friend Module Dialogs
     ''' <summary>
-    ''' Runs the action; the first form of type T that opens meanwhile is handed to inspect and
-    ''' then closed, as a user would close a modal dialog.
+    ''' Runs the action; the first form of type T that opens meanwhile is closed, as a user would
+    ''' close a modal dialog, and returned to be inspected.
     ''' </summary>
-    Friend Function WhileClosing(Of T As Form)(action As Action) As T
+    Friend Function WhileClosing(Of T As Form)(action As Action, close As Action(Of T)) As T
         Dim seen As T = Nothing
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick, Sub()
                                    Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault()
                                    If f IsNot Nothing AndAlso seen Is Nothing Then
                                        seen = f
-                                       f.Close()
+                                       close(f)
                                    End If
                                End Sub
         timer.Start()
