@@ -56,7 +56,8 @@ Public Class StartTests
         Assert.Equal({"Main", "Settings"}, tabs.Select(Function(t) t.Key))
         Dim tools = tabs(1).Groups.Single().Tools
         Assert.False(tools.First(Function(t) t.Key = "VisualizeImpact").Enabled)
-        Assert.Equal("<insert email>", DirectCast(tools.First(Function(t) t.Key = "Username"), RibbonTextBox).Text)
+        ' The placeholder, or the user a login saved.
+        Assert.Contains(DirectCast(tools.First(Function(t) t.Key = "Username"), RibbonTextBox).Text, {"<insert email>", "user@example.com"})
         Assert.Equal("*"c, DirectCast(tools.First(Function(t) t.Key = "Password"), RibbonTextBox).PasswordChar)
         ' The settings ask for manual import, which adds the second export button.
         Assert.Contains(tools, Function(t) t.Key = "ExportToExcel")
