@@ -98,7 +98,7 @@ namespace Datacubist.simplebim.Developer.Core
 
 namespace Datacubist.simplebim.Developer.Core.Units
 {
-    public enum DimensionalUnitName { milimeter, centimeter, meter, squareMilimeter, squareCentimeter, squareMeter, cubicMilimeter, cubicCentimeter, cubicMeter }
+    public enum DimensionalUnitName { milimeter, meter, squareMilimeter, squareMeter, cubicMilimeter, cubicMeter }
     public enum UnitType { Length, Area, Volume }
 
     /// <summary>A unit of one dimension; its size comes from the length named (squareMeter and meter both mean metres).</summary>
@@ -107,11 +107,10 @@ namespace Datacubist.simplebim.Developer.Core.Units
         protected UnitBase(DimensionalUnitName name, int power)
         {
             Name = name;
-            var n = name.ToString();
-            double length = n.EndsWith("ilimeter") ? 0.001 : n.EndsWith("entimeter") ? 0.01 : 1;
-            Factor = Math.Pow(length, power);
-            UnitSymbol = (length == 0.001 ? "mm" : length == 0.01 ? "cm" : "m") + (power == 2 ? "²" : power == 3 ? "³" : "");
-            Decimals = length == 1 ? 3 : length == 0.01 ? 1 : 0;
+            bool mm = name.ToString().EndsWith("ilimeter");
+            Factor = Math.Pow(mm ? 0.001 : 1, power);
+            UnitSymbol = (mm ? "mm" : "m") + (power == 2 ? "²" : power == 3 ? "³" : "");
+            Decimals = mm ? 0 : 3;
         }
 
         public DimensionalUnitName Name { get; }

@@ -609,7 +609,7 @@ namespace Datacubist.simplebim.Developer.Core.DataCube.Query
 
 namespace Datacubist.simplebim.Developer.Core.DataCube.ReferenceGeometry
 {
-    public enum TransparencyType { None, Half, Transparent50, Transparent75 }
+    public enum TransparencyType { None, Half, Transparent50 }
 
     public class Transparency
     {

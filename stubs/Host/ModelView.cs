@@ -22,7 +22,6 @@ namespace Datacubist.simplebim.Developer.Core.DataCube.DataModelView
     {
         protected Model _model;
         readonly Dictionary<Table, TableView> tableViews = new Dictionary<Table, TableView>();
-        int suspended;
 
         public ModelView()
         {
@@ -41,7 +40,6 @@ namespace Datacubist.simplebim.Developer.Core.DataCube.DataModelView
         public RowViewGroupCollection InScopeGroups { get; }
         public RowViewGroupCollection FilteredInGroups { get; }
         public TableClassificationList TableClassifications { get; } = new TableClassificationList();
-        public bool IsSuspendedEvents => suspended > 0;
         public virtual bool IncludeAll => true;
 
         /// <summary>Host side: builds the view for a model, as the host does when it opens one.</summary>
@@ -91,8 +89,9 @@ namespace Datacubist.simplebim.Developer.Core.DataCube.DataModelView
 
         public bool TryGetFilteredInRow(ReferenceValue reference, out RowView row) => TryGetFilteredInRow(reference?.Reference, out row);
 
-        public void SuspendEvents(bool b) => suspended++;
-        public void ResumeEvents(bool b) => suspended = Math.Max(0, suspended - 1);
+        // The view raises no events of its own but ModelReloaded, so there is nothing to hold back.
+        public void SuspendEvents(bool b) { }
+        public void ResumeEvents(bool b) { }
 
         /// <summary>Host side: the actors drawn for a row, through the view's override.</summary>
         public ActorKeyCollection GetActorKeys(RowView row)

@@ -37,12 +37,10 @@ namespace Datacubist.simplebim.Developer.Core.DataCube.Commands
         static readonly CommandEngine engine = new CommandEngine();
         public static CommandEngine Create() => engine;
         public int ScopeDepth { get; private set; }
-        public int ScopesClosed { get; private set; }
-        public List<ICommand> Done { get; } = new List<ICommand>();
         public void BeginUndoScope() => ScopeDepth++;
-        public void EndUndoScope() { ScopeDepth--; ScopesClosed++; }
-        public void DoModelCommandWithUndo(Model model, ICommand command) { command.Execute(); Done.Add(command); }
-        public void DoModelViewCommandWithUndo(ModelView view, ICommand command) { command.Execute(); Done.Add(command); }
+        public void EndUndoScope() => ScopeDepth--;
+        public void DoModelCommandWithUndo(Model model, ICommand command) => command.Execute();
+        public void DoModelViewCommandWithUndo(ModelView view, ICommand command) => command.Execute();
     }
 
     public class SetRowGroupPropertyValue : ICommand
