@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports Datacubist.simplebim.Developer.Desktop
 Imports Infragistics.Documents.Excel
 
@@ -20,7 +21,10 @@ Public Class ExcelTests
     <Fact>
     Public Sub ExportWritesOneRowPerMergedMaterial()
         Dim o As New Opened
-        Dim s = Export(o)
+        Dim path = IO.Path.GetTempFileName() & ".xlsx"
+        WhileClosing(Of Form)(Sub() o.View.RibbonToolClick("Main", "UNREADABLE_7092"), ChoosingFile(path))
+        Assert.Equal("info: Select save location for excel file: Export to excel file completed.", Messages.Shown.Last())
+        Dim s = Workbook.Load(path).Worksheets(0)
         Assert.Equal("Fire rating", s.Rows(0).Cells(11).Value)
         Assert.Equal(New Object() {"Wall", "Concrete", 9.0, "Gross", True, "TRUE", True, 200.0, "Basic Wall 250", "", "Concrete C30/37", "EI60"}, Line(s, 1))
         Assert.Equal(New Object() {"Wall", "Brick", 3.0, "Gross", True, "FALSE", False, Nothing, "Brick Wall", "", "Brick", ""}, Line(s, 3))
@@ -48,9 +52,12 @@ Public Class ExcelTests
     <Fact>
     Public Sub ImportMakesAGroupPerResult()
         Dim o As New Opened
-        o.Import({"Wall", "Concrete", 200.0, "SUCCESS", 2700.0, 300.0, "FACTOR-CONCRETE", "Concrete C30/37"},
-                 {"WALL", "mineral wool", "50", "SUCCESS", 90.0, 45.0, "FACTOR-MINERAL-WOOL", "Mineral wool 50"},
-                 {"Slab", "Bitumen", Nothing, "UNRECOGNIZED", Nothing, Nothing, Nothing, "Bitumen membrane"})
+        Dim sheet = Opened.ResultsSheet({"Wall", "Concrete", 200.0, "SUCCESS", 2700.0, 300.0, "FACTOR-CONCRETE", "Concrete C30/37"},
+                                        {"WALL", "mineral wool", "50", "SUCCESS", 90.0, 45.0, "FACTOR-MINERAL-WOOL", "Mineral wool 50"},
+                                        {"Slab", "Bitumen", Nothing, "UNRECOGNIZED", Nothing, Nothing, Nothing, "Bitumen membrane"})
+        o.View.GetRibbonTabs()
+        WhileClosing(Of Form)(Sub() o.View.RibbonToolClick("Main", "UNREADABLE_3782"), ChoosingFile(sheet))
+        Assert.True(DirectCast(o.Field("_buttonMaterialDetails"), Datacubist.simplebim.Developer.Desktop.Ribbon.RibbonButton).Enabled)
         Dim concrete = o.Group("Class: Wall, Material: Concrete, Thickness: 200 mm")
         Assert.Equal({"dim-1", "dim-3"}, concrete.ModelGroup.Rows.Select(Function(r) r.Reference))
         Assert.Equal(New Object() {"Wall", "Concrete", "Concrete C30/37", 2700.0, 300.0, 96.8},

@@ -94,6 +94,10 @@ Friend Class Opened
     ''' absolute, by volume, details, full name (Nothing leaves a cell empty).
     ''' </summary>
     Friend Sub Import(ParamArray rows()() As Object)
+        [Call]("ImportResultsFromExcel", ResultsSheet(rows))
+    End Sub
+
+    Friend Shared Function ResultsSheet(ParamArray rows()() As Object) As String
         Dim path = IO.Path.GetTempFileName() & ".xls"
         Dim wb As New Workbook(WorkbookFormat.Excel97To2003)
         Dim s = wb.Worksheets.Add("Results")
@@ -107,11 +111,21 @@ Friend Class Opened
             Next
         Next
         wb.Save(path)
-        [Call]("ImportResultsFromExcel", path)
-    End Sub
+        Return path
+    End Function
 End Class
 
 Friend Module Dialogs
+    ''' <summary>
+    ''' Closes Mono's file dialog as a user would who typed the path and pressed Save or Open.
+    ''' </summary>
+    Friend Function ChoosingFile(path As String) As Action(Of Form)
+        Return Sub(f)
+                   f.Controls.OfType(Of ComboBox)().First(Function(c) Not c.Text.StartsWith("Excel files")).Text = path
+                   f.Controls.OfType(Of Button)().First(Function(b) b.Text = "Save" OrElse b.Text = "Open").PerformClick()
+               End Sub
+    End Function
+
     ''' <summary>
     ''' Runs the action; the first form of type T that opens meanwhile is closed, as a user would
     ''' close a modal dialog, and returned to be inspected.
