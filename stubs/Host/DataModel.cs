@@ -137,6 +137,10 @@ namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues
         public string Reference { get; }
         protected override object Raw => Reference;
         public bool TryGetRow(Model model, out Row row) => (row = model.FindRow(Reference)) != null;
+
+        /// <summary>The references a cell value holds: none, one, or a list.</summary>
+        public static IEnumerable<ReferenceValue> In(CellValueBase value) =>
+            value is ReferenceValue r ? new[] { r } : value as IEnumerable<ReferenceValue> ?? Enumerable.Empty<ReferenceValue>();
     }
 
     public class ReferenceValueList : CellValueBase, IEnumerable<ReferenceValue>
@@ -360,8 +364,7 @@ namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel
             get
             {
                 var refs = Model.Tables.SelectMany(t => t.Rows)
-                    .Where(r => r.Cells.Values.Any(v => v is ReferenceValue rv ? rv.Reference == Reference
-                                                      : v is ReferenceValueList l && l.Any(x => x.Reference == Reference)))
+                    .Where(r => r.Cells.Values.Any(v => ReferenceValue.In(v).Any(x => x.Reference == Reference)))
                     .Select(r => new ReferenceValue(r.Reference)).ToList();
                 return refs.Count > 0 ? new ReferenceValueList(refs) : null;
             }
@@ -574,13 +577,9 @@ namespace Datacubist.simplebim.Developer.Core.DataCube.DataModel.Helpers
 
         public bool TryGetReferencedRows(IdentityBase identity, out Query.RowCollection rows)
         {
-            rows = null;
             var column = row.Table.Columns.FirstOrDefault(c => c.Identities.Contains(identity.Key));
-            var v = column == null ? null : Get(column.Key);
-            var refs = v is ReferenceValue r ? new[] { r } : v as IEnumerable<ReferenceValue>;
-            if (refs == null) return false;
             rows = new Query.RowCollection();
-            foreach (var reference in refs)
+            foreach (var reference in ReferenceValue.In(column == null ? null : Get(column.Key)))
                 if (reference.TryGetRow(row.Model, out var found)) rows.Add(found);
             return rows.Count > 0;
         }

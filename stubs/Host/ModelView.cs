@@ -113,9 +113,7 @@ namespace Datacubist.simplebim.Developer.Core.DataCube.DataModelView
             actors.Merge(item.ModelRow as RowReferenceGeometry);
             foreach (var column in item.ModelRow.Table.Columns.Where(c => c.ColumnType == ColumnType.Reference))
             {
-                var value = item.ModelRow.Cells[column].Value;
-                var refs = value is ReferenceValue r ? new[] { r } : value as IEnumerable<ReferenceValue>;
-                foreach (var reference in refs ?? Enumerable.Empty<ReferenceValue>())
+                foreach (var reference in ReferenceValue.In(item.ModelRow.Cells[column].Value))
                     actors.Merge(_model.FindRow(reference.Reference) as RowReferenceGeometry);
             }
         }
