@@ -94,7 +94,7 @@ Public Class FormMaterialBrowser
                 If _idDic.TryGetValue(rv.ModelRow, objectId) Then
                     differentMaterial = True
                     Dim materialUrl As String = String.Empty
-                    materialUrl = String.Format("{0}/materials/{1}?token={2}&amp;embed=true", _baseUrl, objectId, _token)
+                    materialUrl = String.Format("{0}/materials/{1}?token={2}&embed=true", _baseUrl, objectId, _token)
                     Me.Url = materialUrl
                     Me.Text = firstMaterial.IfcMaterial
                     Exit For

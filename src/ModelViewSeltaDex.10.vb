@@ -68,7 +68,7 @@ Partial Public Class ModelViewSeltaDex
         CType(button, RibbonToolBase).ToolTipText = "Go to the resources of SeltaDex (open in non-headless browser)"
         group.Tools.Add(button)
         _ghostToggleButtonCalculation = New RibbonToggleButton("CalculationState", "Boo", "NOTboo", RibbonButtonSize.Large, My.Resources.ghost_with_eyes_32x32, My.Resources.ghost_with_eyes_32x32, False)
-        CType(button, RibbonToolBase).BeginGroup = True
+        CType(_ghostToggleButtonCalculation, RibbonToolBase).BeginGroup = True
         CType(_ghostToggleButtonCalculation, RibbonToolBase).ToolTipText = "Show/Hide Ghost (Boo!)"
         group.Tools.Add(_ghostToggleButtonCalculation)
 

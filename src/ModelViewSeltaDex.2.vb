@@ -119,17 +119,17 @@ Partial Public Class ModelViewSeltaDex
 
         ' Menu items here are standalone variables rather than the shared ribbonMenuItem, but each
         ' is still added before the next is built.
-        Dim infoButton As New RibbonMenuItem("Info on properties", "Info_on_properties", False)
+        Dim infoButton As New RibbonMenuItem("Info_on_properties", "Info on properties", False)
         infoButton.ToolTipText = "Show info on IFC Properties, their categories and the values they may take."
         infoButton.Enabled = True
         configureButton.MenuItems.Add(infoButton)
 
-        Dim unusedProperty As New RibbonMenuItem("Hide unused properties", "Hide_unused_properties", False)
+        Dim unusedProperty As New RibbonMenuItem("Hide_unused_properties", "Hide unused properties", False)
         unusedProperty.ToolTipText = "Help i can not see all properties"
         unusedProperty.Enabled = True
         configureButton.MenuItems.Add(unusedProperty)
 
-        Dim configuredProperty As New RibbonMenuItem("Show only configured properties", "Show_only_configured_properties", False)
+        Dim configuredProperty As New RibbonMenuItem("Show_only_configured_properties", "Show only configured properties", False)
         configuredProperty.ToolTipText = "Show only properties tagged to categories. Import alternative settings tab from the configuration files tab."
         configuredProperty.Enabled = True
         configureButton.MenuItems.Add(configuredProperty)

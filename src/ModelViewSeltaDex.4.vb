@@ -13,9 +13,9 @@ Partial Public Class ModelViewSeltaDex
 #Region "Select larger than"
 
     ''' <summary>
-    ''' Selects the groups whose impact values make up a share of the summed impact, taken from
-    ''' the highest values down or from the lowest values up. The percentage is a fraction, so
-    ''' 0.2 means 20%. Returns True only when at least one row was selected.
+    ''' Selects the groups whose impact values make up a share of the summed distinct impact
+    ''' values, taken from the highest values down or from the lowest values up. The percentage
+    ''' is a fraction, so 0.2 means 20%. Returns True only when at least one row was selected.
     ''' </summary>
     Private Function TrySelectObjectsFromGroup(ByVal propertyIdentity As IdentityBase, ByVal percentage As Double, ByVal fromTop As Boolean) As Boolean
 
@@ -26,8 +26,8 @@ Partial Public Class ModelViewSeltaDex
         Dim highestValue As Double
         Dim lowestValue As Double
 
-        ' Keyed by impact value, so groups with equal values share one entry. The keys stay in
-        ' ascending order.
+        ' Keyed by impact value, so groups with equal values share one entry, and their value
+        ' counts once toward the total. The keys stay in ascending order.
         Dim mergedDictionary As New SortedDictionary(Of Double, RowViewCollection)
 
         Dim classification = Me.ModelView.Cube.Classifications(LookupString(7632))
@@ -50,11 +50,10 @@ Partial Public Class ModelViewSeltaDex
                     ' fails this conversion.
                     Dim numericValue As DataModel.CellValues.DoubleValue = cellValue
 
-                    ' Groups whose property resolves to Nothing count toward neither the total
-                    ' nor any dictionary entry, so they are never selected.
-                    If cellValue IsNot Nothing Then
-
-                        total += numericValue.Value
+                    ' Groups whose property resolves to Nothing or to the Double.MinValue marker
+                    ' count toward neither the total nor any dictionary entry, so they are never
+                    ' selected.
+                    If cellValue IsNot Nothing AndAlso numericValue.Value <> minValue Then
 
                         If selectTop Then
                             highestValue = numericValue.Value
@@ -77,6 +76,7 @@ Partial Public Class ModelViewSeltaDex
                             existingGroupPropertyValueRows = New RowViewCollection
                             existingGroupPropertyValueRows.Merge(current)
                             mergedDictionary.Add(numericValue.Value, existingGroupPropertyValueRows)
+                            total += numericValue.Value
                         End If
                     End If
                 Else
@@ -182,9 +182,7 @@ Partial Public Class ModelViewSeltaDex
                 cellValue = groupProperty.ResolvedValue
                 Dim numericValue As DataModel.CellValues.DoubleValue = cellValue
 
-                If cellValue IsNot Nothing Then
-                    valuesTotal += numericValue.Value
-
+                If cellValue IsNot Nothing AndAlso numericValue.Value <> emptyValue Then
                     If first Then
                         maxValue = numericValue.Value
                         minValue = numericValue.Value
@@ -199,20 +197,23 @@ Partial Public Class ModelViewSeltaDex
                         End If
                     End If
 
-                    If Not uniqueValues.Contains(numericValue.Value) Then uniqueValues.Add(numericValue.Value)
+                    ' Each distinct value counts once toward the total, as the percentage walk
+                    ' below takes it.
+                    If Not uniqueValues.Contains(numericValue.Value) Then
+                        uniqueValues.Add(numericValue.Value)
+                        valuesTotal += numericValue.Value
+                    End If
                 Else
-                    ' Every group whose property resolves to Nothing shares one
-                    ' Double.MinValue entry. It adds a position to the list but changes
+                    ' Every group whose property resolves to Nothing or to the marker shares
+                    ' one Double.MinValue entry. It adds a position to the list but changes
                     ' neither the total nor minValue or maxValue.
                     If Not uniqueValues.Contains(emptyValue) Then uniqueValues.Add(emptyValue)
                 End If
             End If
         Next
 
-        ' Only quartile mode sorts. Percentage mode walks the values in group order.
-        If Not usePercentages Then
-            uniqueValues.Sort()
-        End If
+        ' Both modes walk the values in ascending order, the empty marker first.
+        uniqueValues.Sort()
 
         ' Values per quartile. For 10 distinct values, 2.5 rounds to even, giving 2.
         globalCount = CInt(Math.Round(uniqueValues.Count / 4, 0))
@@ -232,8 +233,8 @@ Partial Public Class ModelViewSeltaDex
         clusterMax(3) = maxValue
 
         previousValue = 0
-        ' First() throws on an empty list, so at least one group must carry the property.
-        previousValue = uniqueValues.First()
+        ' With no group carrying the property the list is empty and this gives 0.
+        previousValue = uniqueValues.FirstOrDefault()
 
         If usePercentages Then
 
@@ -250,14 +251,12 @@ Partial Public Class ModelViewSeltaDex
             ' Borders lie at 33%, 50%, 80% and 100% of the summed values.
             runningTotal = 0
             clusterIndex = 0
-            previousValue = uniqueValues.First()
-            first = True
+            previousValue = uniqueValues.FirstOrDefault()
 
-            ' The first value is never added to runningTotal. At most one border is passed per
-            ' value.
+            ' Every value but the empty marker is added to runningTotal. At most one border is
+            ' passed per value.
             For Each currentValue In uniqueValues
-                If first Then
-                    first = False
+                If currentValue = emptyValue Then
                     Continue For
                 End If
 

@@ -28,9 +28,9 @@ Partial Public Class ModelViewSeltaDex
     Private Sub SetResultPercentages(view As ModelView, propertyIdentity As IdentityBase, setIdentity As IdentityBase)
         Dim totResultClassification As ClassificationBase = view.Cube.Classifications.Item(Consts.Trans.resultsLabel)
 
-        ' The total covers every group carrying the property, including groups with no
-        ' filtered-in rows, so the written shares need not add up to 100. Example: values 30
-        ' and 70 give 30.0 and 70.0.
+        ' The total covers every group carrying a value other than the Double.MinValue marker,
+        ' including groups with no filtered-in rows, so the written shares need not add up to
+        ' 100. Example: values 30 and 70 give 30.0 and 70.0.
         Dim sum As Double = 0
         Dim groups As ReadOnlyCollection(Of RowViewGroup) = view.FilteredInGroups.GetGroupsByClassification(totResultClassification, False)
         For Each grp As RowViewGroup In groups
@@ -43,7 +43,7 @@ Partial Public Class ModelViewSeltaDex
                 value = prop.ResolvedValue
                 Dim dblValue As DoubleValue = CType(value, DoubleValue)
 
-                If (value IsNot Nothing) Then
+                If (value IsNot Nothing AndAlso dblValue.Value <> Double.MinValue) Then
                     sum = sum + dblValue.Value
                 End If
             End If
@@ -68,8 +68,9 @@ Partial Public Class ModelViewSeltaDex
                 If (grp.HasFilteredInRows) Then
 
                     ' Double.MinValue is treated as the empty marker, the same one
-                    ' VisualizeResults uses, and gets a share of 0.
-                    If (value IsNot Nothing AndAlso dblValue.Value <> Double.MinValue) Then
+                    ' VisualizeResults uses, and gets a share of 0, as every group does when
+                    ' the total is 0.
+                    If (value IsNot Nothing AndAlso dblValue.Value <> Double.MinValue AndAlso sum <> 0) Then
                         Dim result As Double = Math.Round((dblValue.Value / sum) * 100, 1)
 
                         Dim setCommand As New SetRowGroupPropertyValue(grp.ModelGroup, setIdentity, New DoubleValue(result))
@@ -134,8 +135,8 @@ Partial Public Class ModelViewSeltaDex
         Dim groups As ReadOnlyCollection(Of RowViewGroup) = view.FilteredInGroups.GetGroupsByClassification(totResultClassification, False)
         Dim maxResult As Double
         Dim minResult As Double
-        ' A group that carries the property but has no value is recorded once under this
-        ' marker, so it still takes a place in valueList.
+        ' A group that carries the property but has no value, or this marker as its value, is
+        ' recorded once under this marker, so it still takes a place in valueList.
         Dim emptyValue As Double = Double.MinValue
         Dim valueList As New List(Of Double)
         Dim firstRequired As Boolean = True
@@ -151,9 +152,8 @@ Partial Public Class ModelViewSeltaDex
                 value = prop.ResolvedValue
                 dblValue = CType(value, DoubleValue)
 
-                If (value IsNot Nothing) Then
+                If (value IsNot Nothing AndAlso dblValue.Value <> emptyValue) Then
 
-                    accumulatedValue = accumulatedValue + dblValue.Value
                     'setup min and max
                     If firstRequired Then
 
@@ -173,10 +173,11 @@ Partial Public Class ModelViewSeltaDex
                     End If
 
                     ' Only distinct values are kept, so the interval split counts values, not
-                    ' groups.
+                    ' groups, and each counts once toward the total.
                     If (Not valueList.Contains(dblValue.Value)) Then
 
                         valueList.Add(dblValue.Value)
+                        accumulatedValue = accumulatedValue + dblValue.Value
                     End If
 
                 Else
@@ -188,15 +189,8 @@ Partial Public Class ModelViewSeltaDex
             End If
         Next
 
-        'reverse it to have it correctly set
-        If usePercentages Then
-            ' Reverse only flips the order in which values were first met; it does not sort
-            ' them.
-            valueList.Reverse()
-        Else
-            ' Ascending sort, so the empty marker comes first when present.
-            valueList.Sort()
-        End If
+        ' Ascending sort in both modes, so the empty marker comes first when present.
+        valueList.Sort()
 
         ' Math.Round rounds halves to even, for example 10 values give 2.5, then 2 per
         ' interval.
@@ -228,9 +222,8 @@ Partial Public Class ModelViewSeltaDex
         intervalMaxs(3) = maxResult
 
         Dim minValue As Double = 0
-        ' This needs at least one group carrying the property; with an empty list First
-        ' throws.
-        minValue = valueList.First()
+        ' With no group carrying the property the list is empty and this gives 0.
+        minValue = valueList.FirstOrDefault()
 
         If usePercentages Then
             ' Cumulative thresholds at 33, 50, 80 and 100 percent of the total. Example: a
@@ -238,14 +231,11 @@ Partial Public Class ModelViewSeltaDex
             Dim intervals As Double() = {accumulatedValue * 0.33, accumulatedValue * 0.5, accumulatedValue * 0.8, accumulatedValue * 1.0}
             Dim currentThreshold As Double = 0
             intervalCount = 0
-            minValue = valueList.First()
-            firstRequired = True
+            minValue = valueList.FirstOrDefault()
             For Each value As Double In valueList
 
-                ' The first value is skipped, so the running sum starts from the second value.
-                If firstRequired Then
-                    firstRequired = False
-                Else
+                ' Every value but the empty marker is added to the running sum.
+                If value <> emptyValue Then
                     currentThreshold = currentThreshold + value
 
                     If (currentThreshold > intervals(intervalCount)) Then

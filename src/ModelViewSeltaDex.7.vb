@@ -62,7 +62,8 @@ Partial Public Class ModelViewSeltaDex
           offset += 1
         Next
 
-        Dim row As Integer = 1
+        ' Material rows start below the export metadata written to A3 to C11.
+        Dim row As Integer = 12
         For Each m As MaterialSeltaDex In materials
           s.Rows(row).Cells(0).Value = m.Class
           s.Rows(row).Cells(1).Value = m.IfcMaterial
@@ -236,7 +237,7 @@ Partial Public Class ModelViewSeltaDex
         Dim commitId As String = String.Empty
         If TryUploadToWebServiceDirect(addonSettings, cubeTempPath, unzipFolder, cubeNameId, myId.ToString(), commitId) Then
 
-          ' Stays empty when the model view table or its first row is missing. It is HTML-encoded
+          ' Stays empty when the model view table or its first row is missing. It is URL-encoded
           ' before it goes into the URL.
           Dim project As String = String.Empty
           Dim TableModel As Table = Me.Model.Tables(Constants.SimplebimModelView)
@@ -258,7 +259,7 @@ Partial Public Class ModelViewSeltaDex
           addonSiteUrl = addonSiteUrl.Replace(OtherEltarixAddinResources.template_packageid, packageIdInt.ToString())
 
           addonSiteUrl = addonSiteUrl.Replace(Constants.template_templateversion, GetTemplateVersion().ToString())
-          addonSiteUrl = addonSiteUrl.Replace(Constants.template_simplebimproject, HttpUtility.HtmlEncode(project))
+          addonSiteUrl = addonSiteUrl.Replace(Constants.template_simplebimproject, Uri.EscapeDataString(project))
           ' Opens the result URL with the shell, which normally means the default browser.
           Process.Start(addonSiteUrl)
           success = True
@@ -379,9 +380,9 @@ Partial Public Class ModelViewSeltaDex
       _loggedin = False
     End If
 
-    ' On success the progress is left open for the download step. On failure it is closed here,
-    ' but only if it was started here.
-    If trackStatus And Not success Then
+    ' On success the download step closes the progress. It is closed here when that step did not
+    ' run or the login failed, but only if it was started here.
+    If trackStatus AndAlso Datacubist.simplebim.Developer.Core.Application.Progress.IsRunning Then
       Datacubist.simplebim.Developer.Core.Application.Progress.Done()
     End If
 

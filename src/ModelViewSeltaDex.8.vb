@@ -348,8 +348,8 @@ Partial Public Class ModelViewSeltaDex
             End If
 
             ' The values are written out again only when all required values are present.
-            If Not String.IsNullOrEmpty(helpUrl) AndAlso Not String.IsNullOrWhiteSpace(postUrl) AndAlso _
-               Not String.IsNullOrWhiteSpace(commitUrl) AndAlso Not String.IsNullOrWhiteSpace(loginUrlValue) AndAlso _
+            If Not String.IsNullOrEmpty(helpUrlValue) AndAlso Not String.IsNullOrWhiteSpace(postUrlValue) AndAlso _
+               Not String.IsNullOrWhiteSpace(commitUrlValue) AndAlso Not String.IsNullOrWhiteSpace(loginUrlValue) AndAlso _
                Not String.IsNullOrWhiteSpace(errorUrlValue) AndAlso Not String.IsNullOrWhiteSpace(errorMessageValue) AndAlso _
                Not String.IsNullOrWhiteSpace(getUrlValue) AndAlso Not String.IsNullOrWhiteSpace(errorMessageLoginValue) Then
                 helpUrl = helpUrlValue

@@ -161,6 +161,7 @@ Friend Class OptimiWebServiceAPI
                     If TypeOf errx.Response Is HttpWebResponse Then
                         Dim fail As HttpWebResponse = Nothing
                         fail = errx.Response
+                        response = fail
 
                         'Not Authorized to do API
                         Dim result As Integer = CInt(fail.StatusCode)
@@ -192,6 +193,7 @@ Friend Class OptimiWebServiceAPI
                     response = Nothing
                 End If
             Finally
+                If Not response Is Nothing Then response.Close()
                 request = Nothing
                 semModel = Nothing
                 ser = Nothing
@@ -290,20 +292,24 @@ Friend Class OptimiWebServiceAPI
         requestStream.Write(boundaryBytes, 0, boundaryBytes.Length)
 
         Dim headerTemplate As String = "Content-Disposition: form-data; name=""file""; filename=""{0}""" + vbCrLf + "Content-Type: {1}" + vbCrLf + vbCrLf
-        ' The part name is always "file"; only the first two values after the template fill
-        ' its placeholders.
-        Dim header As String = String.Format(headerTemplate, uploadedFileKeyOnServer, fileName, contentType)
+        ' The part name is always "file"; the file name and the content type fill the
+        ' placeholders.
+        Dim header As String = String.Format(headerTemplate, fileName, contentType)
         Dim headerBytes As Byte() = Encoding.UTF8.GetBytes(header)
         requestStream.Write(headerBytes, 0, headerBytes.Length)
 
         memStream = New FileStream(filepath, FileMode.Open, FileAccess.Read)
-        ' Copies the file in 4096-byte blocks until Read returns 0.
+        ' Copies the file in 4096-byte blocks until Read returns 0. The file is closed even when
+        ' a write fails.
         Dim buffer As Byte() = New Byte(4095) {}
         Dim bytesRead As Int32 = 0
-        While (InlineAssignHelper(bytesRead, memStream.Read(buffer, 0, buffer.Length))) <> 0
-            requestStream.Write(buffer, 0, bytesRead)
-        End While
-        memStream.Close()
+        Try
+            While (InlineAssignHelper(bytesRead, memStream.Read(buffer, 0, buffer.Length))) <> 0
+                requestStream.Write(buffer, 0, bytesRead)
+            End While
+        Finally
+            memStream.Close()
+        End Try
 
         ' Write the trailer for the content.
         TRAILER = vbCrLf & "--" + boundary + "--" + vbCrLf
@@ -332,7 +338,8 @@ Friend Class OptimiWebServiceAPI
             End If
         Catch e As Exception    'Dont throw an error just return as if the operation didnt work
             If TypeOf e Is WebException AndAlso TypeOf DirectCast(e, WebException).Response Is HttpWebResponse Then
-                httpError = CInt(DirectCast(DirectCast(e, WebException).Response, HttpWebResponse).StatusCode)
+                response = DirectCast(e, WebException).Response
+                httpError = CInt(DirectCast(response, HttpWebResponse).StatusCode)
             End If
 
             If Not response Is Nothing Then
@@ -341,7 +348,7 @@ Friend Class OptimiWebServiceAPI
             End If
         Finally
             request = Nothing
-
+            If Not response Is Nothing Then response.Close()
         End Try
 
         If success Then
@@ -430,8 +437,7 @@ Friend Class OptimiWebServiceAPI
 
                     If (response.StatusCode = HttpStatusCode.OK) Then
 
-                        DownloadFile(response, filepath)
-                        resultsFetched = True
+                        resultsFetched = DownloadFile(response, filepath)
                         Exit Do
                     Else
 
@@ -439,6 +445,10 @@ Friend Class OptimiWebServiceAPI
                         Dim responseStream As Stream = response.GetResponseStream()
                         Dim reader As New StreamReader(responseStream)
                         Dim textErrors As String = reader.ReadToEnd()
+                        ' Closed and cleared, so a later attempt without a response does not
+                        ' read it again.
+                        response.Close()
+                        response = Nothing
 
                         Dim fatalError As Boolean = False
 

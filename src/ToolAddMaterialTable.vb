@@ -15,8 +15,7 @@ Public Class ToolAddMaterialTable
     Implements IWithModuleConfiguration
 
     ''' <summary>
-    ''' Set only by Apply and never cleared, so after one successful Apply this instance keeps
-    ''' reporting a changed model and view.
+    ''' Set by each Apply: True only when that run added the table.
     ''' </summary>
     Private _added As Boolean
     Private _configuration As ModuleConfiguration
@@ -57,8 +56,9 @@ Public Class ToolAddMaterialTable
     Public Sub Apply(modelView As ModelView) Implements ITemplateModule.Apply
         Dim table As Table
 
-        ' If the table already exists, Apply returns before setting _added, so ModelChanged and
-        ' ModelViewChanged stay False for this run. The name here must match the one in Add and
+        _added = False
+        ' If the table already exists, Apply returns with _added False, so ModelChanged and
+        ' ModelViewChanged are False for this run. The name here must match the one in Add and
         ' GetClassification below.
         If modelView.Model.Tables.Contains("SeltaDex-Mapping") Then Exit Sub
         table = modelView.Model.Tables.Add("SeltaDex-Mapping")

@@ -896,7 +896,7 @@ Public Class ToolPopulateMaterialTable
 
          value = DirectCast(d.Value, DataModel.CellValues.MeasureValue)
 
-         Dim ac As Double = UnitUtility.ConvertMeasureValue(value.Value, DirectCast(columnView.ModelColumn, MeasureValueColumnBase).Unit, New VolumeUnit(DimensionalUnitName.squareMeter))
+         Dim ac As Double = UnitUtility.ConvertMeasureValue(value.Value, DirectCast(columnView.ModelColumn, MeasureValueColumnBase).Unit, New VolumeUnit(DimensionalUnitName.cubicMeter))
 
          value = New DataModel.CellValues.MeasureValue(ac)
 
@@ -974,7 +974,7 @@ Public Class ToolPopulateMaterialTable
 
          value = DirectCast(d.Value, DataModel.CellValues.MeasureValue)
 
-         Dim ac As Double = UnitUtility.ConvertMeasureValue(value.Value, DirectCast(columnView.ModelColumn, MeasureValueColumnBase).Unit, New VolumeUnit(DimensionalUnitName.squareMeter))
+         Dim ac As Double = UnitUtility.ConvertMeasureValue(value.Value, DirectCast(columnView.ModelColumn, MeasureValueColumnBase).Unit, New VolumeUnit(DimensionalUnitName.cubicMeter))
 
          value = New DataModel.CellValues.MeasureValue(ac)
 
@@ -1253,7 +1253,7 @@ Public Class ToolPopulateMaterialTable
 
             If Not String.IsNullOrEmpty(strValue) Then
 
-               If role.ToLower <> "relatingtype" Then
+               If strValue.ToLower <> "relatingtype" Then
                   role = strValue
                   Return True
                End If

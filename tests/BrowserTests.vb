@@ -15,7 +15,7 @@ Public Class BrowserTests
         o.Player.SetRowViewSelection(o.Rows("ifcmat-1", "dim-1"))
         o.View.RibbonToolClick("Settings", "UNREADABLE_14830")
         Dim browser = DirectCast(o.Field("_materialBrowser"), FormMaterialBrowser)
-        Assert.Equal(Url("/materials/FACTOR-CONCRETE?token=abc&amp;embed=true"), browser.Url)
+        Assert.Equal(Url("/materials/FACTOR-CONCRETE?token=abc&embed=true"), browser.Url)
         Assert.Equal("Concrete", browser.Text)
         Assert.NotNull(browser.Icon)
 
@@ -24,7 +24,7 @@ Public Class BrowserTests
         Assert.Same(browser, o.Field("_materialBrowser"))
         ' Thicknesses equal once rounded in the model's unit count as one material.
         o.Player.SetRowViewSelection(o.Rows("ifcmat-1", "ifcmat-2", "dim-2"))
-        Assert.Equal(Url("/materials/FACTOR-MINERAL-WOOL?token=abc&amp;embed=true"), browser.Url)
+        Assert.Equal(Url("/materials/FACTOR-MINERAL-WOOL?token=abc&embed=true"), browser.Url)
         o.Player.SetRowViewSelection(o.Rows("ifcmat-1", "ifcmat-3", "dim-1"))
         Assert.Equal({"about:blank", "IFC Material Browser"}, {browser.Url, browser.Text})
         ' Rows without a details id leave the page blank too.
@@ -39,7 +39,7 @@ Public Class BrowserTests
         Assert.NotSame(browser, second)
         Assert.Equal("about:blank", second.Url)
         o.Player.SetRowViewSelection(o.Rows("ifcmat-1", "dim-1"))
-        Assert.Equal(Url("/materials/FACTOR-CONCRETE?token=&amp;embed=true"), second.Url)
+        Assert.Equal(Url("/materials/FACTOR-CONCRETE?token=&embed=true"), second.Url)
         second.Close()
     End Sub
 End Class

@@ -26,16 +26,17 @@ Public Class ExcelTests
         Assert.Equal("info: Select save location for excel file: Export to excel file completed.", Messages.Shown.Last())
         Dim s = Workbook.Load(path).Worksheets(0)
         Assert.Equal("Fire rating", s.Rows(0).Cells(11).Value)
-        Assert.Equal(New Object() {"Wall", "Concrete", 9.0, "Gross", True, "TRUE", True, 200.0, "Basic Wall 250", "", "Concrete C30/37", "EI60"}, Line(s, 1))
-        Assert.Equal(New Object() {"Wall", "Brick", 3.0, "Gross", True, "FALSE", False, Nothing, "Brick Wall", "", "Brick", ""}, Line(s, 3))
-        Assert.Equal(New Object() {"Slab", "Concrete", 4.0, "Net"}, Line(s, 4).Take(4))
+        Assert.Equal(New Object() {"Wall", "Concrete", 9.0, "Gross", True, "TRUE", True, 200.0, "Basic Wall 250", "", "Concrete C30/37", "EI60"}, Line(s, 12))
+        Assert.Equal(New Object() {"Wall", "Brick", 3.0, "Gross", True, "FALSE", False, Nothing, "Brick Wall", "", "Brick", ""}, Line(s, 14))
+        Assert.Equal(New Object() {"Slab", "Concrete", 4.0, "Net"}, Line(s, 15).Take(4))
         ' The broken-geometry steel row is left out; the one without a quantity counts as one.
-        Assert.Equal(New Object() {"Beam", "Steel", 1.0, "Broken"}, Line(s, 6).Take(4))
+        Assert.Equal(New Object() {"Beam", "Steel", 1.0, "Broken"}, Line(s, 17).Take(4))
         ' Openings merged from two types and two fire ratings show the counts.
-        Assert.Equal(New Object() {"Opening", "Air", 2.0, "Gross", True, "FALSE", False, Nothing, "2 items found", "", "", "2 items found"}, Line(s, 7))
-        Assert.Equal(New Object() {"Covering", "Gypsum board", 0.1}, Line(s, 8).Take(3))
-        Assert.Null(s.Rows(9).Cells(3).Value)
-        ' What the material rows do not overwrite of the header block.
+        Assert.Equal(New Object() {"Opening", "Air", 2.0, "Gross", True, "FALSE", False, Nothing, "2 items found", "", "", "2 items found"}, Line(s, 18))
+        Assert.Equal(New Object() {"Covering", "Gypsum board", 0.1}, Line(s, 19).Take(3))
+        Assert.Null(s.Rows(20).Cells(3).Value)
+        ' The material rows come below the header block and keep it whole.
+        Assert.Equal("simplebim addon knowledge", s.GetCell("A3").Value)
         Assert.Equal("Exported :", s.GetCell("A10").Value)
         Assert.IsType(Of DateTime)(s.GetCell("B10").Value)
     End Sub
@@ -44,9 +45,9 @@ Public Class ExcelTests
     Public Sub QuantitySourcePicksTheIfcColumns()
         Dim o As New Opened
         o.View.RibbonToolClick("Main", "UNREADABLE_3142")
-        Assert.Equal(250.0, Export(o).Rows(1).Cells(7).Value)
+        Assert.Equal(250.0, Export(o).Rows(12).Cells(7).Value)
         o.View.RibbonToolClick("Main", "UNREADABLE_3030")
-        Assert.Equal(200.0, Export(o).Rows(1).Cells(7).Value)
+        Assert.Equal(200.0, Export(o).Rows(12).Cells(7).Value)
     End Sub
 
     <Fact>
@@ -74,8 +75,9 @@ Public Class ExcelTests
         Assert.Equal("FACTOR-CONCRETE", ids(o.Model.FindRow("dim-3")))
         Assert.False(ids.ContainsKey(o.Model.FindRow("dim-6")))
 
-        ' A second import replaces the groups.
-        o.Import({"Wall", "Brick", Nothing, "SUCCESS", 1.0, 1.0, "", "Brick"})
+        ' A second import replaces the groups, also when no result has a by-volume value to
+        ' cluster.
+        o.Import({"Wall", "Brick", Nothing, "SUCCESS", 1.0, Nothing, "", "Brick"})
         Assert.Equal({"Class: Wall, Material: Brick", "UNREADABLE_6282"}, o.Groups().Select(Function(g) g.Name))
     End Sub
 

@@ -1,3 +1,4 @@
+Imports Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues
 Imports Datacubist.simplebim.Developer.Core.DataCube.DataModelView
 Imports Datacubist.simplebim.Developer.Core.DataCube.Query
 Imports Datacubist.simplebim.Developer.Core.DataCube.ReferenceGeometry
@@ -27,6 +28,10 @@ Public Class ResultsViewTests
         Return o.Row(reference).Color.Value.ToArgb
     End Function
 
+    Private Shared Sub SetValue(o As Opened, group As String, index As Integer, value As Double)
+        o.Group(group).ModelGroup.GroupProperties.TrySetValue(o.View.Cube.Identities("UNREADABLE_" & index), New DoubleValue(value))
+    End Sub
+
     Private Shared Function Isolated(o As Opened) As String()
         Return o.Palette.Isolated.Select(Function(k) k.Id.Replace("actor-", "")).OrderBy(Function(s) s).ToArray()
     End Function
@@ -48,9 +53,29 @@ Public Class ResultsViewTests
     Public Sub ColoursObjectsByCumulativeShare()
         Dim o = WithResults()
         o.View.RibbonToolClick("Main", "UNREADABLE_4072")
-        ' No value passes a third of the total before the last one: one band from the lowest up.
-        Assert.Equal(Color.FromArgb(223, 254, 0).ToArgb, ColorOf(o, "beam-1"))
+        ' The values summed from the lowest up pass a third of the total with the highest one,
+        ' which leaves the green band.
+        Assert.Equal(Color.FromArgb(254, 176, 5).ToArgb, ColorOf(o, "beam-1"))
         Assert.Equal(Color.FromArgb(118, 205, 2).ToArgb, ColorOf(o, "slab-1"))
+        ' A value holding the empty marker is grey and moves no border.
+        SetValue(o, "Class: Wall, Material: Mineral wool, Thickness: 50 mm", 11478, Double.MinValue)
+        o.View.RibbonToolClick("Main", "UNREADABLE_4072")
+        Assert.Equal(Color.FromArgb(254, 176, 5).ToArgb, ColorOf(o, "beam-1"))
+        Assert.Equal(Color.FromArgb(118, 205, 2).ToArgb, ColorOf(o, "slab-1"))
+    End Sub
+
+    <Fact>
+    Public Sub ClustersByCumulativeShareFromTheLowestValue()
+        Dim o As New Opened
+        o.Import({"Wall", "Concrete", 200.0, "SUCCESS", 14.0, 1.0, "", "Concrete C30/37"},
+                 {"Wall", "Mineral wool", 50.0, "SUCCESS", 64.0, 1.0, "", "Mineral wool 50"},
+                 {"Wall", "Brick", Nothing, "SUCCESS", 10.0, 1.0, "", "Brick"},
+                 {"Slab", "Concrete", 200.0, "SUCCESS", 12.0, 1.0, "", "Concrete C30/37"})
+        Dim id = Function(i As Integer) o.View.Cube.Identities("UNREADABLE_" & i)
+        o.Call("SetResultClusters", o.View, id(11478), id(7398), True)
+        ' 10, 12 and 14 pass a third of the total at 14, and 64 passes half of it.
+        Dim clusters = o.Groups().Where(Function(g) Opened.Prop(g, 11478) IsNot Nothing).OrderBy(Function(g) CDbl(Opened.Prop(g, 11478)))
+        Assert.Equal({"Low", "Low", "Mid", "Excellent"}, clusters.Select(Function(g) CStr(Opened.Prop(g, 7398))))
     End Sub
 
     <Fact>
@@ -61,6 +86,10 @@ Public Class ResultsViewTests
         o.View.RibbonToolClick("Main", "UNREADABLE_4276")
         Assert.Equal(Color.FromArgb(0, 125, 125, 125).ToArgb, ColorOf(o, "wall-2"))
         Assert.Equal(TransparencyType.Half, o.Row("wall-2").Transparency.Type)
+        ' The Double.MinValue marker is left out of the total of the shares.
+        SetValue(o, "Class: Beam, Material: Steel", 11478, Double.MinValue)
+        o.Call("SetResultPercentages", o.View, o.View.Cube.Identities("UNREADABLE_11478"), o.View.Cube.Identities("UNREADABLE_7198"))
+        Assert.Equal(52.0, Opened.Prop(o.Group("Class: Wall, Material: Concrete, Thickness: 200 mm"), 7198))
     End Sub
 
     <Fact>
@@ -86,6 +115,16 @@ Public Class ResultsViewTests
         ' the groups without a value last of all.
         o.View.RibbonToolClick("Main", "UNREADABLE_5380")
         Assert.Equal({"covering-1", "slab-1", "slab-2", "wall-1", "wall-2"}, Isolated(o))
+
+        ' Equal values count once in the total, as in the walk: 40 and 30 pass 80 % of 80.
+        Dim same As New Opened
+        same.Import({"Wall", "Concrete", 200.0, "SUCCESS", 40.0, 1.0, "", "Concrete C30/37"},
+                    {"Wall", "Mineral wool", 50.0, "SUCCESS", 30.0, 1.0, "", "Mineral wool 50"},
+                    {"Wall", "Brick", Nothing, "SUCCESS", 10.0, 1.0, "", "Brick"},
+                    {"Slab", "Concrete", 200.0, "SUCCESS", 10.0, 1.0, "", "Concrete C30/37"},
+                    {"Beam", "Steel", Nothing, "SUCCESS", 10.0, 1.0, "", "Steel S355"})
+        same.View.RibbonToolClick("Main", "UNREADABLE_5182")
+        Assert.Equal({"wall-1", "wall-3"}, Isolated(same))
     End Sub
 
     <Fact>

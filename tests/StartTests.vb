@@ -51,6 +51,8 @@ Public Class StartTests
         Assert.Equal({"Undo", "Redo", "IFC_search", "UNREADABLE_3268", "UNREADABLE_3500"}, groups(0).Tools.Select(Function(t) t.Key))
         Dim calculator = DirectCast(groups(1).Tools(2), RibbonButton)
         Assert.Equal({"UNREADABLE_4832", "UNREADABLE_4982", "UNREADABLE_5182", "UNREADABLE_5380"}, calculator.MenuItems.Select(Function(t) t.Key))
+        Dim properties = DirectCast(groups(1).Tools.First(Function(t) t.Key = "UNREADABLE_5938"), RibbonButton)
+        Assert.Equal({"Info_on_properties", "Hide_unused_properties", "Show_only_configured_properties"}, properties.MenuItems.Select(Function(t) t.Key))
 
         Dim tabs = o.View.GetRibbonTabs()
         Assert.Equal({"Main", "Settings"}, tabs.Select(Function(t) t.Key))

@@ -70,6 +70,13 @@ Public Class TemplateTests
         ' A component takes its container's class, type and structural flag.
         Dim plate = MaterialRows(o, "plate-1").Single()
         Assert.Equal({"Element assembly", "Steel stair", "True"}, {Cell(plate, 1256), Cell(plate, 2042), Cell(plate, 1890)})
+        ' A layer set usage naming the relating type takes the role from the related objects' type.
+        Dim beam = o.Model.FindRow("beam-1")
+        Dim usage = beam.Table.Columns.Add(o.View.Cube.Identities("forLayerSet@IfcMaterialLayerSetUsage"), Columns.ColumnType.Reference)
+        beam.Cells.Add(usage.Key, "RelatingType")
+        beam.Cells.Add("@IFC.@RELATEDOBJECTSTYPE", "Girder")
+        Call New ToolPopulateMaterialTable().Apply(o.View)
+        Assert.Equal("Girder", Cell(MaterialRows(o, "beam-1").Single(), 2094))
     End Sub
 
     <Fact>

@@ -86,6 +86,7 @@ Public Class WebServiceTests
         Dim fields = server.Received.Values.Last()
         Assert.Equal(uploads + 1, server.Received.Count)
         Assert.Equal({"UserLogin", "RevitModel", "RevitModels"}, {fields("LoginId"), fields("ProjectName"), fields("AggregateListName")})
+        Assert.Matches("name=""file""; filename=""cube_[0-9a-f-]+\.xls""\r\nContent-Type: LoadBalancerTypeName$", fields("file head"))
         ' Opening the page is where Mono stops (Process.Start throws), after the address is built.
         Assert.Equal("error: Module error: Problem uploading the Excel file: Cannot find the specified file", Messages.Shown.Last())
         Assert.Empty(Directory.GetFiles(Path.Combine(Path.GetTempPath(), "simplebim", "SeltaDex")))

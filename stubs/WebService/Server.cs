@@ -136,7 +136,8 @@ namespace SeltaDexWebService
             Send(c, 200, "text/plain", Guid.NewGuid().ToString());
         }
 
-        // Parts by form name; the body is bytes (the file part is binary). Each delimiter is
+        // Parts by form name, and each part's header lines under its name and " head"; the body is
+        // bytes (the file part is binary). Each delimiter is
         // CRLF "--" boundary; a CRLF is put in front so a body starting with "--" boundary matches.
         static Dictionary<string, byte[]> ParseMultipart(byte[] body, string boundary)
         {
@@ -153,6 +154,7 @@ namespace SeltaDexWebService
                 {
                     var name = Regex.Match(Encoding.UTF8.GetString(data, start, head - start), "\\bname=\"([^\"]*)\"");
                     if (name.Success) parts[name.Groups[1].Value] = data.Skip(head + 4).Take(next - head - 4).ToArray();
+                    if (name.Success) parts[name.Groups[1].Value + " head"] = data.Skip(start).Take(head - start).ToArray();
                 }
                 pos = next;
             }
@@ -180,7 +182,8 @@ namespace SeltaDexWebService
             Send(c, 200, "application/vnd.ms-excel", ms.ToArray());
         }
 
-        // Material rows start at row 1 and last while column 3 (quantity type) is filled:
+        // Material rows start at row 12, below the export's metadata, and last while column 3
+        // (quantity type) is filled:
         // class col 0, IFC material col 1, quantity col 2, thickness col 7, full name col 10.
         IWorkbook Results(ISheet src)
         {
@@ -188,10 +191,10 @@ namespace SeltaDexWebService
             var sheet = book.CreateSheet("Results");
             var header = sheet.CreateRow(0);
             for (int i = 0; i < Headers.Length; i++) header.CreateCell(i).SetCellValue(Headers[i]);
-            for (int r = 1; Text(src.GetRow(r), 3).Trim() != ""; r++)
+            for (int r = 12; Text(src.GetRow(r), 3).Trim() != ""; r++)
             {
                 var row = src.GetRow(r);
-                var o = sheet.CreateRow(r);
+                var o = sheet.CreateRow(sheet.LastRowNum + 1);
                 var material = Text(row, 1);
                 o.CreateCell(0).SetCellValue(Text(row, 0));
                 o.CreateCell(1).SetCellValue(material);
@@ -227,9 +230,8 @@ namespace SeltaDexWebService
         static void Send(HttpListenerContext c, int status, string type, string body) =>
             Send(c, status, type, Encoding.UTF8.GetBytes(body));
 
-        // Sent chunked (no Content-Length): Mono's HttpWebRequest then frees the connection when
-        // the body is read, even though the add-on never closes its login and upload responses;
-        // with a Content-Length the third request waited for one of only two connections.
+        // Sent chunked (no Content-Length): Mono's HttpWebRequest then frees the connection as soon
+        // as the body is read.
         static void Send(HttpListenerContext c, int status, string type, byte[] body)
         {
             c.Response.StatusCode = status;
