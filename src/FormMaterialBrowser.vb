@@ -58,7 +58,7 @@ Public Class FormMaterialBrowser
     ''' </summary>
     Private Sub ProcessSelection(rows As Datacubist.Simplebim.Developer.Core.DataCube.DataModelView.RowViewCollection)
         ' Selected rows from other tables take no part in the comparison below.
-        Dim table = DirectCast(Me._modelPlayer.ActiveModel.Tables("IFC_MATERIAL"), Datacubist.Simplebim.Developer.Core.DataCube.DataModel.Table)
+        Dim table = Me._modelPlayer.ActiveModel.Tables("IFC_MATERIAL")
         If table Is Nothing Then
             Exit Sub
         End If

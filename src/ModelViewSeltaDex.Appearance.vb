@@ -213,7 +213,7 @@ Partial Public Class ModelViewSeltaDex
             .AddExtension = True
             .Title = "Select save location for excel file"
             ' Example: model "Tower.ifc" suggests "Tower_ModelView.xlsx".
-            .FileName = String.Concat(DirectCast(StripFileExtension(GetModelName(_modelPlayer.ActiveModel)), String), "_ModelView.xlsx")
+            .FileName = String.Concat(StripFileExtension(GetModelName(_modelPlayer.ActiveModel)), "_ModelView.xlsx")
             .DefaultExt = "xlsx"
             .Filter = "Excel files (*.xlsx)|*.xlsx"
         End With
@@ -222,9 +222,9 @@ Partial Public Class ModelViewSeltaDex
             Dim fileName As String = sfd.FileName
 
             If ExportToExcelFile(fileName, eerror) Then
-                Messages.ShowInfo(sfd.Title, "Export to excel file completed.", DirectCast(Broker.Frame, Form))
+                Messages.ShowInfo(sfd.Title, "Export to excel file completed.", Broker.Frame)
             Else
-                Messages.ShowError(sfd.Title, "Failed to export to excel file.", DirectCast(Broker.Frame, Form))
+                Messages.ShowError(sfd.Title, "Failed to export to excel file.", Broker.Frame)
             End If
         End If
     End Sub

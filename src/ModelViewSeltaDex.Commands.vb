@@ -49,9 +49,7 @@ Partial Public Class ModelViewSeltaDex
                 If _workspaceToggleStateIsResults Then
                     _modelPlayer.OpenWorkspace(New Guid(StringResources.StringTable.GetString(718)))
                 Else
-                    ' This branch requires the player to be a SingleModelPlayer. Any other
-                    ' player type throws InvalidCastException here.
-                    DirectCast(_modelPlayer, SingleModelPlayer).OpenWorkspace(New Guid(StringResources.StringTable.GetString(7122)))
+                    _modelPlayer.OpenWorkspace(New Guid(StringResources.StringTable.GetString(7122)))
                 End If
                 _workspaceToggleStateIsResults = Not _workspaceToggleStateIsResults
                 Return True
@@ -164,7 +162,7 @@ Partial Public Class ModelViewSeltaDex
 
         ' Only rows holding the 7550 reference contribute actors. A row without it adds
         ' nothing and does not fall back to the base behaviour.
-        If Not DirectCast(item.ModelRow, Row).Helper.TryGetReferenceValue(StringResources.StringTable.GetString(7550), referenceValue) Then Return
+        If Not item.ModelRow.Helper.TryGetReferenceValue(StringResources.StringTable.GetString(7550), referenceValue) Then Return
 
         ' The referenced row counts only if it is filtered in and carries geometry. Otherwise
         ' no actor is added.

@@ -157,7 +157,7 @@ Partial Public Class ModelViewSeltaDex
                 resultGroup.GroupProperties.TrySetValue(VolumetricIdentity, New Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues.DoubleValue(res.ByVolume))
             End If
 
-            resultGroup.GroupProperties.TrySetValue(descriptionParameter, New Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues.StringValue(CStr(GetMaterialFullName(res))))
+            resultGroup.GroupProperties.TrySetValue(descriptionParameter, New Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues.StringValue(GetMaterialFullName(res)))
 
             ' set ID -> row mapping
             If Not String.IsNullOrEmpty(res.Details) Then
@@ -176,7 +176,7 @@ Partial Public Class ModelViewSeltaDex
         Next
 
         ' In-scope material rows not covered by any result go into one extra group.
-        Dim matTable = DirectCast(AppPlayer, SingleModelPlayer).ActiveModelView.ModelView.InScopeTables(Parameter.Materials)
+        Dim matTable = AppPlayer.ActiveModelView.ModelView.InScopeTables(Parameter.Materials)
 
         If matTable IsNot Nothing Then
             For Each modelRowView In matTable.InScopeRows

@@ -168,10 +168,10 @@ Partial Public Class ModelViewSeltaDex
           accessToken = _loginResults.access_token
         End If
         _materialBrowser = New FormMaterialBrowser(_modelPlayer, _materialBaseUrl, accessToken, _matIdDic)
-        _materialBrowser.Show(CType(Broker.Frame, IWin32Window))
+        _materialBrowser.Show(Broker.Frame)
         ' Seeds the new browser with the current row selection, only when something is selected.
         If _modelPlayer.RowViewSelection IsNot Nothing AndAlso _modelPlayer.RowViewSelection.Count > 0 Then
-          _materialBrowser.SetRowSelection(New RowViewCollection(CType(_modelPlayer.RowViewSelection, IEnumerable(Of RowView))))
+          _materialBrowser.SetRowSelection(New RowViewCollection(_modelPlayer.RowViewSelection))
         End If
     End Select
   End Sub

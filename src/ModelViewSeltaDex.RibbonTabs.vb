@@ -57,19 +57,19 @@ Partial Public Class ModelViewSeltaDex
 
         ' Starts a new section inside the History group, setting the unit choice apart from undo
         ' and redo.
-        CType(_qtyOptions, RibbonToolBase).BeginGroup = True
+        _qtyOptions.BeginGroup = True
         group.Tools.Add(_qtyOptions)
 
         button = New RibbonButton("Export", "Export to Excel", RibbonButtonSize.Large, False, My.Resources.Small64)
-        CType(button, RibbonToolBase).BeginGroup = True
-        CType(button, RibbonToolBase).ToolTipText = "To Excel"
+        button.BeginGroup = True
+        button.ToolTipText = "To Excel"
         group.Tools.Add(button)
         button = New RibbonButton("Help", "Help", RibbonButtonSize.Large, False, My.Resources.Question32)
-        CType(button, RibbonToolBase).ToolTipText = "Go to the resources of SeltaDex (open in non-headless browser)"
+        button.ToolTipText = "Go to the resources of SeltaDex (open in non-headless browser)"
         group.Tools.Add(button)
         _ghostToggleButtonCalculation = New RibbonToggleButton("CalculationState", "Boo", "NOTboo", RibbonButtonSize.Large, My.Resources.ghost_with_eyes_32x32, My.Resources.ghost_with_eyes_32x32, False)
-        CType(_ghostToggleButtonCalculation, RibbonToolBase).BeginGroup = True
-        CType(_ghostToggleButtonCalculation, RibbonToolBase).ToolTipText = "Show/Hide Ghost (Boo!)"
+        _ghostToggleButtonCalculation.BeginGroup = True
+        _ghostToggleButtonCalculation.ToolTipText = "Show/Hide Ghost (Boo!)"
         group.Tools.Add(_ghostToggleButtonCalculation)
 
         extensionTab = New RibbonTab("Settings", "Settings")
@@ -91,60 +91,60 @@ Partial Public Class ModelViewSeltaDex
 
         _buttonPublishResults = New RibbonButton("3dModel", "Publish On SeltaDex", RibbonButtonSize.Large, False, My.Resources.ThreeDIcon)
 
-        CType(_buttonPublishResults, RibbonToolBase).ToolTipText = "Publish Results on SeltaDex"
+        _buttonPublishResults.ToolTipText = "Publish Results on SeltaDex"
         ' Publish starts disabled, and nothing in this method enables it.
-        CType(_buttonPublishResults, RibbonToolBase).Enabled = False
+        _buttonPublishResults.Enabled = False
         group.Tools.Add(_buttonPublishResults)
         _buttonVisualize = New RibbonButton("VisualizeImpact", "Visualize Impact", RibbonButtonSize.Large, False, My.Resources.visualize_smooth_32x32)
-        CType(_buttonVisualize, RibbonToolBase).ToolTipText = "Visualize Impact"
+        _buttonVisualize.ToolTipText = "Visualize Impact"
         ' The parent button is disabled, but each menu item below is enabled on its own.
-        CType(_buttonVisualize, RibbonToolBase).Enabled = False
+        _buttonVisualize.Enabled = False
 
         ' The underscore here marks a local, not a field, so the item is reachable only through
         ' the menu.
         Dim _buttonVisualizeKgPerM2 = New RibbonMenuItem("Impact_kg_per_m2", "Environmental Impact / m2", False)
-        CType(_buttonVisualizeKgPerM2, RibbonToolBase).ToolTipText = "Environmental Impact / m2"
-        CType(_buttonVisualizeKgPerM2, RibbonToolBase).Enabled = True
+        _buttonVisualizeKgPerM2.ToolTipText = "Environmental Impact / m2"
+        _buttonVisualizeKgPerM2.Enabled = True
         _buttonVisualize.MenuItems.Add(_buttonVisualizeKgPerM2)
 
         Dim _buttonVisualizeM3 = New RibbonMenuItem("Impact_m3", "Environmental Impact / m3", False)
-        CType(_buttonVisualizeM3, RibbonToolBase).ToolTipText = "Environmental Impact / m3"
-        CType(_buttonVisualizeM3, RibbonToolBase).Enabled = True
+        _buttonVisualizeM3.ToolTipText = "Environmental Impact / m3"
+        _buttonVisualizeM3.Enabled = True
         _buttonVisualize.MenuItems.Add(_buttonVisualizeM3)
 
         Dim _buttonVisualizePiece = New RibbonMenuItem("Impact_pcs", "Environmental Impact / pcs (length)", False)
-        CType(_buttonVisualizePiece, RibbonToolBase).ToolTipText = "Environmental Impact / pcs (length)"
-        CType(_buttonVisualizePiece, RibbonToolBase).Enabled = True
+        _buttonVisualizePiece.ToolTipText = "Environmental Impact / pcs (length)"
+        _buttonVisualizePiece.Enabled = True
         _buttonVisualize.MenuItems.Add(_buttonVisualizePiece)
 
         group.Tools.Add(_buttonVisualize)
 
         'indicator selection
         _buttonSelectImpact = New RibbonButton("EnvironmentalImpactSelection", "Select Indicator", RibbonButtonSize.Large, False, My.Resources.select_impact_icon)
-        CType(_buttonSelectImpact, RibbonToolBase).ToolTipText = "Select indicator to visualize"
-        CType(_buttonSelectImpact, RibbonToolBase).Enabled = False
+        _buttonSelectImpact.ToolTipText = "Select indicator to visualize"
+        _buttonSelectImpact.Enabled = False
 
         Dim subButton = New RibbonMenuItem("Global_warming_potential", "Global warming potential (kg CO2e)", False)
-        CType(subButton, RibbonToolBase).ToolTipText = "Global warming potential (kg CO2e)"
-        CType(subButton, RibbonToolBase).Enabled = True
+        subButton.ToolTipText = "Global warming potential (kg CO2e)"
+        subButton.Enabled = True
 
         _buttonSelectImpact.MenuItems.Add(subButton)
 
         subButton = New RibbonMenuItem("Ozone_depletion_potential", "Ozone depletion potential (kg CFC-11e)", False)
-        CType(subButton, RibbonToolBase).ToolTipText = "Ozone depletion potential (kg CFC-11e)"
-        CType(subButton, RibbonToolBase).Enabled = True
+        subButton.ToolTipText = "Ozone depletion potential (kg CFC-11e)"
+        subButton.Enabled = True
 
         _buttonSelectImpact.MenuItems.Add(subButton)
 
         subButton = New RibbonMenuItem("Acidification_potential_of_land_and_water", "Acidification potential of land and water (kg SO2e)", False)
-        CType(subButton, RibbonToolBase).ToolTipText = "Acidification potential of land and water (kg SO2e)"
-        CType(subButton, RibbonToolBase).Enabled = True
+        subButton.ToolTipText = "Acidification potential of land and water (kg SO2e)"
+        subButton.Enabled = True
 
         _buttonSelectImpact.MenuItems.Add(subButton)
 
         subButton = New RibbonMenuItem("Eutrophication_potential", "Eutrophication potential (kg PO43-e)", False)
-        CType(subButton, RibbonToolBase).ToolTipText = "Eutrophication potential (kg PO43-e)"
-        CType(subButton, RibbonToolBase).Enabled = True
+        subButton.ToolTipText = "Eutrophication potential (kg PO43-e)"
+        subButton.Enabled = True
 
         _buttonSelectImpact.MenuItems.Add(subButton)
 
@@ -153,49 +153,49 @@ Partial Public Class ModelViewSeltaDex
         'select intensity
 
         _buttonSelectIntensity = New RibbonButton("IntensitySelection", "Select Intensity", RibbonButtonSize.Large, False, My.Resources.select_intensity_icon)
-        CType(_buttonSelectIntensity, RibbonToolBase).ToolTipText = "Select intensity"
-        CType(_buttonSelectIntensity, RibbonToolBase).Enabled = False
+        _buttonSelectIntensity.ToolTipText = "Select intensity"
+        _buttonSelectIntensity.Enabled = False
 
         Dim subButtonIntensity = New RibbonMenuItem("kg_CO2e_m2", "kg CO2e/m2", False)
-        CType(subButtonIntensity, RibbonToolBase).ToolTipText = "kg CO2e/m2"
-        CType(subButtonIntensity, RibbonToolBase).Enabled = True
+        subButtonIntensity.ToolTipText = "kg CO2e/m2"
+        subButtonIntensity.Enabled = True
 
         _buttonSelectIntensity.MenuItems.Add(subButtonIntensity)
 
         subButtonIntensity = New RibbonMenuItem("kg_CO2e_m3", "kg CO2e/m3", False)
-        CType(subButtonIntensity, RibbonToolBase).ToolTipText = "kg CO2e/m3"
-        CType(subButtonIntensity, RibbonToolBase).Enabled = True
+        subButtonIntensity.ToolTipText = "kg CO2e/m3"
+        subButtonIntensity.Enabled = True
 
         _buttonSelectIntensity.MenuItems.Add(subButtonIntensity)
 
         ' The id says "m_based_piece" while the caption says "kg CO2e/m". The id is the one
         ' "kg_CO2e_piece" must be told apart from.
         subButtonIntensity = New RibbonMenuItem("kg_CO2e_m_based_piece", "kg CO2e/m", False)
-        CType(subButtonIntensity, RibbonToolBase).ToolTipText = "kg CO2e/m"
-        CType(subButtonIntensity, RibbonToolBase).Enabled = True
+        subButtonIntensity.ToolTipText = "kg CO2e/m"
+        subButtonIntensity.Enabled = True
 
         _buttonSelectIntensity.MenuItems.Add(subButtonIntensity)
 
         subButtonIntensity = New RibbonMenuItem("kg_CO2e_piece", "kg CO2e/pcs (length based)", False)
-        CType(subButtonIntensity, RibbonToolBase).ToolTipText = "kg CO2e/pcs (length based)"
-        CType(subButtonIntensity, RibbonToolBase).Enabled = True
+        subButtonIntensity.ToolTipText = "kg CO2e/pcs (length based)"
+        subButtonIntensity.Enabled = True
 
         _buttonSelectIntensity.MenuItems.Add(subButtonIntensity)
 
         group.Tools.Add(_buttonSelectIntensity)
 
         _buttonSelectStatus = New RibbonButton("SelectStatus", "Select Status", RibbonButtonSize.Large, False, My.Resources.select_status_32x32)
-        CType(_buttonSelectStatus, RibbonToolBase).ToolTipText = "Make a selection of objects based on configuration status"
-        CType(_buttonSelectStatus, RibbonToolBase).Enabled = False
+        _buttonSelectStatus.ToolTipText = "Make a selection of objects based on configuration status"
+        _buttonSelectStatus.Enabled = False
 
         Dim subButtonStatus = New RibbonMenuItem("1ClickLCA_object_specified", "1ClickLCA Specified And Others", False)
-        CType(subButtonStatus, RibbonToolBase).ToolTipText = "Objects that have 1ClickLCA material configurated and does not have other materials than 1ClickLCA configurated"
-        CType(subButtonStatus, RibbonToolBase).Enabled = True
+        subButtonStatus.ToolTipText = "Objects that have 1ClickLCA material configurated and does not have other materials than 1ClickLCA configurated"
+        subButtonStatus.Enabled = True
         _buttonSelectStatus.MenuItems.Add(subButtonStatus)
 
         subButtonStatus = New RibbonMenuItem("1ClickLca_object_forgotten", "Others Only", False)
-        CType(subButtonStatus, RibbonToolBase).ToolTipText = "Objects that do not have 1ClickLCA material configurated and does have other material configurated"
-        CType(subButtonStatus, RibbonToolBase).Enabled = True
+        subButtonStatus.ToolTipText = "Objects that do not have 1ClickLCA material configurated and does have other material configurated"
+        subButtonStatus.Enabled = True
         _buttonSelectStatus.MenuItems.Add(subButtonStatus)
 
         group.Tools.Add(_buttonSelectStatus)
@@ -203,29 +203,29 @@ Partial Public Class ModelViewSeltaDex
         ' This toggle shares its captions and image with the one on the Main tab. Only the ids,
         ' "Boo" and "CalculationState", tell them apart.
         _ghostToggleButton = New RibbonToggleButton("Boo", "Boo", "NOTboo", RibbonButtonSize.Large, My.Resources.ghost_with_eyes_32x32, My.Resources.ghost_with_eyes_32x32, False)
-        CType(_ghostToggleButton, RibbonToolBase).ToolTipText = "Show/Hide Ghost (Boo!)"
-        CType(_ghostToggleButton, RibbonToolBase).BeginGroup = True
+        _ghostToggleButton.ToolTipText = "Show/Hide Ghost (Boo!)"
+        _ghostToggleButton.BeginGroup = True
         group.Tools.Add(_ghostToggleButton)
 
         button = New RibbonButton("VisualizeClimate", "Visualize Climate", RibbonButtonSize.Large, False, My.Resources.visualize_smooth_32x32)
-        CType(button, RibbonToolBase).ToolTipText = "Visualize Climate"
+        button.ToolTipText = "Visualize Climate"
         group.Tools.Add(button)
         button = New RibbonButton("Reset", "Reset Colors", RibbonButtonSize.Large, False, My.Resources.Reset_colors_smooth_32x32)
-        CType(button, RibbonToolBase).ToolTipText = "Reset Colors"
+        button.ToolTipText = "Reset Colors"
         group.Tools.Add(button)
 
         _buttonMaterialDetails = New RibbonButton("MaterialDetails", "Details", RibbonButtonSize.Large, False, My.Resources.details_icon)
-        CType(_buttonMaterialDetails, RibbonToolBase).ToolTipText = "Open details for materials and environmental impacts on the new window"
+        _buttonMaterialDetails.ToolTipText = "Open details for materials and environmental impacts on the new window"
         ' Starts a new section so the details button stands apart from the colouring tools.
-        CType(_buttonMaterialDetails, RibbonToolBase).BeginGroup = True
-        CType(_buttonMaterialDetails, RibbonToolBase).Enabled = False
+        _buttonMaterialDetails.BeginGroup = True
+        _buttonMaterialDetails.Enabled = False
         group.Tools.Add(_buttonMaterialDetails)
 
         _usernameInput = New RibbonTextBox("Username", "Enter Email:")
         ' Starts the sign-in section. The username and password boxes and the login button follow
         ' in that order.
-        CType(_usernameInput, RibbonToolBase).BeginGroup = True
-        CType(_usernameInput, RibbonToolBase).ToolTipText = "Input the SeltaDex username"
+        _usernameInput.BeginGroup = True
+        _usernameInput.ToolTipText = "Input the SeltaDex username"
         _usernameInput.InitialWidth = 300
         OptimiWebServiceAPI.TryGetSettings(_username, _password)
         ' A stored username is shown when there is one. Otherwise the placeholder is written as
@@ -239,7 +239,7 @@ Partial Public Class ModelViewSeltaDex
         group.Tools.Add(_usernameInput)
 
         _passwordInput = New RibbonTextBox("Password", "Enter_password")
-        CType(_passwordInput, RibbonToolBase).ToolTipText = "Input the SeltaDex password"
+        _passwordInput.ToolTipText = "Input the SeltaDex password"
         ' Only the display is masked. The stored password, when present, is put back into the box
         ' as is.
         _passwordInput.PasswordChar = "*"
@@ -254,7 +254,7 @@ Partial Public Class ModelViewSeltaDex
         group.Tools.Add(_showPasswordChars)
 
         _buttonLogin = New RibbonButton("Login", "Login", RibbonButtonSize.Large, False, My.Resources.login_icon)
-        CType(_buttonLogin, RibbonToolBase).ToolTipText = "Login to the 1ClickLCA portal"
+        _buttonLogin.ToolTipText = "Login to the 1ClickLCA portal"
         group.Tools.Add(_buttonLogin)
 
         ' This second export button exists only when the settings ask for manual import. Its id,
@@ -262,8 +262,8 @@ Partial Public Class ModelViewSeltaDex
         ' distinct.
         If _importManually Then
             button = New RibbonButton("ExportToExcel", "Export To Excel", RibbonButtonSize.Large, False, My.Resources.excel_export)
-            CType(button, RibbonToolBase).ToolTipText = "Export to Excel"
-            CType(button, RibbonToolBase).BeginGroup = True
+            button.ToolTipText = "Export to Excel"
+            button.BeginGroup = True
             group.Tools.Add(button)
         End If
 

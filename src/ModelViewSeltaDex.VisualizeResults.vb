@@ -75,7 +75,7 @@ Partial Public Class ModelViewSeltaDex
 
                         Dim setCommand As New SetRowGroupPropertyValue(grp.ModelGroup, setIdentity, New DoubleValue(result))
 
-                        CommandEngine.Create.DoModelCommandWithUndo(CType(view, ModelView).Model, setCommand)
+                        CommandEngine.Create.DoModelCommandWithUndo(view.Model, setCommand)
                     Else
                         Dim setCommand As New SetRowGroupPropertyValue(grp.ModelGroup, setIdentity, New DoubleValue(0))
 

@@ -38,13 +38,13 @@ Public Class Value
             Return [Double].MinValue
         End If
         If TypeOf _cell.Value Is MeasureValue Then
-            Return ((CType(_cell.Value, MeasureValue)).Value)
+            Return CType(_cell.Value, MeasureValue).Value
         End If
         If TypeOf _cell.Value Is DoubleValue Then
-            Return ((CType(_cell.Value, DoubleValue)).Value)
+            Return CType(_cell.Value, DoubleValue).Value
         End If
         If TypeOf _cell.Value Is IntegerValue Then
-            Return ((CType(_cell.Value, IntegerValue)).Value)
+            Return CType(_cell.Value, IntegerValue).Value
         End If
         Return [Double].MinValue
     End Function
