@@ -62,8 +62,8 @@ Public Class ColorLookUpTableItem
     End Function
 
     Private Function TryGetColorLookUpTable(number As Double, checkMin As Boolean, checkMax As Boolean, ByRef color As Color) As Boolean
-        Dim u1 As Integer
-        Dim v1 As Integer
+        Dim red As Integer
+        Dim green As Integer
         Dim i As Integer
         Dim c As Color
         Dim uncomputable As Color
@@ -76,11 +76,11 @@ Public Class ColorLookUpTableItem
                 c = _endColor
                 Exit For
             ElseIf (i * _factor) <= number And ((i + 1) * _factor) > number Then
-                u1 = GetValidColor(_startColor.R + (i * _factor * _RRange))
-                v1 = GetValidColor(_startColor.G + (i * _factor * _GRange))
-                Dim w1 = GetValidColor(_startColor.B + (i * _factor * _BRange))
+                red = GetValidColor(_startColor.R + (i * _factor * _RRange))
+                green = GetValidColor(_startColor.G + (i * _factor * _GRange))
+                Dim blue = GetValidColor(_startColor.B + (i * _factor * _BRange))
 
-                c = Color.FromArgb(u1, v1, w1)
+                c = Color.FromArgb(red, green, blue)
                 Exit For
             End If
         Next
@@ -96,9 +96,9 @@ Public Class ColorLookUpTableItem
     End Function
 
     Private Function ColorLookUpTable(number As Double) As Color
-        Dim u1 As Integer
-        Dim v1 As Integer
-        Dim w1 As Integer
+        Dim red As Integer
+        Dim green As Integer
+        Dim blue As Integer
         Dim c As Color
         Dim uncomputable As Color
 
@@ -110,11 +110,11 @@ Public Class ColorLookUpTableItem
                 c = _endColor
                 Exit For
             ElseIf (i * _factor) <= number And ((i + 1) * _factor) > number Then
-                u1 = GetValidColor(_startColor.R - (i * _factor * _RRange))
-                v1 = GetValidColor(_startColor.G - (i * _factor * _GRange))
-                w1 = GetValidColor(_startColor.B - (i * _factor * _BRange))
+                red = GetValidColor(_startColor.R - (i * _factor * _RRange))
+                green = GetValidColor(_startColor.G - (i * _factor * _GRange))
+                blue = GetValidColor(_startColor.B - (i * _factor * _BRange))
 
-                c = Color.FromArgb(u1, v1, w1)
+                c = Color.FromArgb(red, green, blue)
                 Exit For
             End If
         Next

@@ -67,7 +67,7 @@ Public Class FormMaterialBrowser
         Dim firstMaterial As MaterialResult = Nothing
         ' Stays True only while every material row matches the first; the first mismatch ends the
         ' scan.
-        Dim differentMaterial As Boolean = True
+        Dim sameMaterial As Boolean = True
         Dim secondMaterial As MaterialResult
         Dim objectId As String
         For Each rv In rows
@@ -76,32 +76,29 @@ Public Class FormMaterialBrowser
                     firstMaterial = GetMaterial(rv.ModelRow)
                     first = False
                 Else
-                    secondMaterial = Nothing
                     secondMaterial = GetMaterial(rv.ModelRow)
                     If Not IsTheSameMaterial(firstMaterial, secondMaterial) Then
-                        differentMaterial = False
+                        sameMaterial = False
                         Exit For
                     End If
                 End If
             End If
         Next
-        If differentMaterial Then
+        If sameMaterial Then
             objectId = String.Empty
-            differentMaterial = False
+            sameMaterial = False
             ' The first selected row found in idDic wins, whatever table it comes from, and later
             ' rows are not checked.
             For Each rv In rows
                 If _idDic.TryGetValue(rv.ModelRow, objectId) Then
-                    differentMaterial = True
-                    Dim materialUrl As String = String.Empty
-                    materialUrl = String.Format("{0}/materials/{1}?token={2}&embed=true", _baseUrl, objectId, _token)
-                    Me.Url = materialUrl
+                    sameMaterial = True
+                    Me.Url = String.Format("{0}/materials/{1}?token={2}&embed=true", _baseUrl, objectId, _token)
                     Me.Text = firstMaterial.IfcMaterial
                     Exit For
                 End If
             Next
             ' At this point True means a page was shown.
-            If differentMaterial Then
+            If sameMaterial Then
                 Return
             End If
         End If

@@ -40,12 +40,12 @@ Public Class MaterialPickSolver
 
     Private Function GetReferencedByMaterialRows(ByVal candidate As RowView) As RowViewCollection
 
-        Dim candidateModelView As RowView = Nothing
+        Dim materialRowView As RowView = Nothing
         Dim materialTable As TableView
         Dim candidateModel As Model
         Dim candidateReferences As CellValues.ReferenceValueList
         Dim candidateReference As CellValues.ReferenceValue
-        Dim implementationReference As Row
+        Dim referencingRow As Row
         Dim rowReference As String = String.Empty
 
         'Get materials from model view (important for Filters)
@@ -59,17 +59,16 @@ Public Class MaterialPickSolver
         If candidateReferences IsNot Nothing Then
             If candidateReferences.Count > 0 Then
                 For Each candidateReference In candidateReferences
-                    implementationReference = Nothing
-                    If candidateReference.TryGetRow(candidateModel, implementationReference) Then
+                    referencingRow = Nothing
+                    If candidateReference.TryGetRow(candidateModel, referencingRow) Then
                         ' Reference comparison against the model table behind the in-scope view,
                         ' so rows from other tables are skipped.
-                        If implementationReference.Table Is materialTable.ModelTable Then 'only look for material rows
+                        If referencingRow.Table Is materialTable.ModelTable Then 'only look for material rows
                             'Check if the model view actually contains the material row
-                            Dim itReference As String = implementationReference.Reference
                             ' Material rows hidden by the active filters are skipped.
-                            If candidate.Table.ModelView.TryGetFilteredInRow(itReference, candidateModelView) Then
+                            If candidate.Table.ModelView.TryGetFilteredInRow(referencingRow.Reference, materialRowView) Then
                                 _singleObject = False
-                                allRelevantRows.Add(candidateModelView)
+                                allRelevantRows.Add(materialRowView)
                             End If
                         End If
                     End If
@@ -143,19 +142,19 @@ Public Class MaterialPickSolver
 
                     Dim materialSection As New PickDataSectionSingle(Constants.Layouts.PICKDATA_HEADER_MATERIAL, Constants.Layouts.PICKDATA_COUNT_MATERIAL, True)
 
-                    Dim materialTable As New Dictionary(Of String, Integer)
+                    Dim materialCounts As New Dictionary(Of String, Integer)
 
                     ' Counts rows per material name, e.g. Concrete, Concrete, Steel gives Concrete
                     ' 2 and Steel 1.
                     For Each row In pickedRows
-                        If Not materialTable.ContainsKey(row.Name) Then
-                            materialTable.Add(row.Name, 1)
+                        If Not materialCounts.ContainsKey(row.Name) Then
+                            materialCounts.Add(row.Name, 1)
                         Else
-                            materialTable(row.Name) += 1
+                            materialCounts(row.Name) += 1
                         End If
                     Next
-                    For Each it In materialTable
-                        materialSection.Items.Add(it.Key, it.Value.ToString)
+                    For Each entry In materialCounts
+                        materialSection.Items.Add(entry.Key, entry.Value.ToString)
                     Next
                     result.Sections.Add(materialSection)
                 Case PickDataStyle.DetailsStyle

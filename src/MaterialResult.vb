@@ -66,9 +66,9 @@ Friend Class MaterialResult
        ''' </summary>
        Friend Function GetRows(model As Model, ByVal publishIfcQuantities As Boolean) As RowCollection
 
-           Dim lengthTable As Table
+           Dim dimensionsTable As Table
 
-           lengthTable = model.Tables("Dimensions")
+           dimensionsTable = model.Tables("Dimensions")
 
            Dim rows As RowCollection = New RowCollection()
 
@@ -76,11 +76,11 @@ Friend Class MaterialResult
            Dim Item_MaterialKey As String = Nothing
            Dim Item_Thickness As MeasureValue = Nothing
 
-           Dim fullNameColumn As String
+           Dim thicknessColumn As String
            Dim itemFullName As String
            Dim fullNameOK As Boolean
 
-           For Each row As Row In lengthTable.Rows
+           For Each row As Row In dimensionsTable.Rows
 
                If row.Helper.TryGetString("Item_ClassKey", Item_ClassKey) = True AndAlso
                    Item_ClassKey.Equals([Class], StringComparison.OrdinalIgnoreCase) AndAlso
@@ -109,13 +109,13 @@ Friend Class MaterialResult
                        ' The thickness measure is read from the column chosen by
                        ' publishIfcQuantities.
                        If publishIfcQuantities Then
-                           fullNameColumn = "IfcQuantity"
+                           thicknessColumn = "IfcQuantity"
                        Else
-                           fullNameColumn = "LayerName"
+                           thicknessColumn = "LayerName"
                        End If
 
                        If HasThickness Then
-                           If row.Helper.TryGetMeasureValue(fullNameColumn, Item_Thickness) = True Then
+                           If row.Helper.TryGetMeasureValue(thicknessColumn, Item_Thickness) = True Then
 
                                ' Both sides are rounded in the model's length unit, so values
                                ' differing only beyond that rounding count as equal.
@@ -128,7 +128,7 @@ Friend Class MaterialResult
                        Else
                            ' Without a thickness on the result, only rows lacking a measure in
                            ' that column match.
-                           If row.Helper.TryGetMeasureValue(fullNameColumn, Item_Thickness) = False Then
+                           If row.Helper.TryGetMeasureValue(thicknessColumn, Item_Thickness) = False Then
                                rows.Add(row)
                            End If
                        End If

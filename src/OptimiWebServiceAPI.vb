@@ -97,9 +97,8 @@ Friend Class OptimiWebServiceAPI
             ' 3600000 ms is one hour.
             request.Timeout = 3600000
             Dim memStream As New MemoryStream()
-            Dim semModel As New DataContractJsonSerializer(GetType(Login))
-            semModel.WriteObject(memStream, loginObj)
-            Dim joutput As New UTF8Encoding()
+            Dim serializer As New DataContractJsonSerializer(GetType(Login))
+            serializer.WriteObject(memStream, loginObj)
 
             'Go thru the stream
             Dim requestStream As Stream = request.GetRequestStream()
@@ -157,10 +156,10 @@ Friend Class OptimiWebServiceAPI
                 End If
             Catch e As Exception
                 If (TypeOf e Is WebException) Then
-                    Dim errx As WebException = e
-                    If TypeOf errx.Response Is HttpWebResponse Then
+                    Dim webError As WebException = e
+                    If TypeOf webError.Response Is HttpWebResponse Then
                         Dim fail As HttpWebResponse = Nothing
-                        fail = errx.Response
+                        fail = webError.Response
                         response = fail
 
                         'Not Authorized to do API
@@ -195,7 +194,7 @@ Friend Class OptimiWebServiceAPI
             Finally
                 If Not response Is Nothing Then response.Close()
                 request = Nothing
-                semModel = Nothing
+                serializer = Nothing
                 ser = Nothing
             End Try
 
@@ -241,7 +240,7 @@ Friend Class OptimiWebServiceAPI
                                        ByRef returnValue As String) As Boolean
 
 
-        Dim memStream As FileStream
+        Dim fileStream As FileStream
         Dim boundary As String
         Dim boundaryBytes As Byte()
         Dim TRAILER As String
@@ -298,17 +297,17 @@ Friend Class OptimiWebServiceAPI
         Dim headerBytes As Byte() = Encoding.UTF8.GetBytes(header)
         requestStream.Write(headerBytes, 0, headerBytes.Length)
 
-        memStream = New FileStream(filepath, FileMode.Open, FileAccess.Read)
+        fileStream = New FileStream(filepath, FileMode.Open, FileAccess.Read)
         ' Copies the file in 4096-byte blocks until Read returns 0. The file is closed even when
         ' a write fails.
         Dim buffer As Byte() = New Byte(4095) {}
         Dim bytesRead As Int32 = 0
         Try
-            While (InlineAssignHelper(bytesRead, memStream.Read(buffer, 0, buffer.Length))) <> 0
+            While (InlineAssignHelper(bytesRead, fileStream.Read(buffer, 0, buffer.Length))) <> 0
                 requestStream.Write(buffer, 0, bytesRead)
             End While
         Finally
-            memStream.Close()
+            fileStream.Close()
         End Try
 
         ' Write the trailer for the content.

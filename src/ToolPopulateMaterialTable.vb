@@ -221,13 +221,13 @@ Public Class ToolPopulateMaterialTable
 
             Dim handledAssociations As Boolean = False
 
-            Dim mdfModelRow = modelRowView.ModelRow
+            Dim modelRow = modelRowView.ModelRow
 
             Dim typeRow As DataModel.Row = Nothing
 
             If modelTable.TryGetColumn("UNREADABLE_19164", typeColumn) Then
 
-               Dim typeMatRefCell = mdfModelRow.Cells(typeColumn.Key)
+               Dim typeMatRefCell = modelRow.Cells(typeColumn.Key)
 
                If typeMatRefCell.HasNonEmptyValue Then
 
@@ -257,11 +257,11 @@ Public Class ToolPopulateMaterialTable
             ' Associations on the instance take precedence. The type's associations are read only
             ' when the instance yields nothing handled. Rows are still attributed to the instance
             ' in both cases.
-            If HandleAssociations(hasAssociationsColumn, Nothing, mdfModelRow) Then
+            If HandleAssociations(hasAssociationsColumn, Nothing, modelRow) Then
 
                handledAssociations = True
 
-            ElseIf typeRow IsNot Nothing AndAlso HandleAssociations(hasAssociationsColumn, typeRow, mdfModelRow) Then
+            ElseIf typeRow IsNot Nothing AndAlso HandleAssociations(hasAssociationsColumn, typeRow, modelRow) Then
 
                handledAssociations = True
 
@@ -270,7 +270,7 @@ Public Class ToolPopulateMaterialTable
             ' Fallback so that every included element in a table with an associations column
             ' appears at least once. The row has no thickness, a total of -1, and "Layer"
             ' composite.
-            If Not handledAssociations Then AddMaterial("Material needs input", Nothing, -1, False, typeRow, mdfModelRow)
+            If Not handledAssociations Then AddMaterial("Material needs input", Nothing, -1, False, typeRow, modelRow)
 
          Next
 
@@ -278,15 +278,15 @@ Public Class ToolPopulateMaterialTable
 
       ' Only rows that never reached a computed area or volume column are left without a
       ' broken-geometry value. This pass gives them an explicit placeholder.
-      Dim externalIfcShapeColumn As DataModel.ColumnBase = Nothing
+      Dim brokenGeometryColumn As DataModel.ColumnBase = Nothing
 
-      If _matTable.TryGetColumn("@IFC.@BROKEN_GEOMETRY", externalIfcShapeColumn) Then
+      If _matTable.TryGetColumn("@IFC.@BROKEN_GEOMETRY", brokenGeometryColumn) Then
 
          For Each matRow As DataModel.Row In _matTable.Rows
 
-            If Not matRow.Cells(externalIfcShapeColumn.Key).HasNonEmptyValue Then
+            If Not matRow.Cells(brokenGeometryColumn.Key).HasNonEmptyValue Then
 
-               matRow.Cells.Add(externalIfcShapeColumn.Key, "Row without value for [@IFC.@BROKEN_GEOMETRY]")
+               matRow.Cells.Add(brokenGeometryColumn.Key, "Row without value for [@IFC.@BROKEN_GEOMETRY]")
 
             End If
 
@@ -427,7 +427,7 @@ Public Class ToolPopulateMaterialTable
       Dim classRefRow As RowView = Nothing
       Dim classRow As DataModel.Row
 
-      Dim d As String
+      Dim role As String
 
       ' Components take their class, type, role and structural flag from their container row. The
       ' used-by reference below still points at the component itself.
@@ -443,13 +443,13 @@ Public Class ToolPopulateMaterialTable
 
       ' The role is read before the class name because coverings resolve their class name from the
       ' role.
-      d = GetObjectRole(typeRow, classRow)
+      role = GetObjectRole(typeRow, classRow)
 
       matRow.Cells.Add(_matColMaterialName.Key, material.Trim)
       matRow.Cells.Add(_matColUsedByType.Key, GetObjectType(classRow))
-      matRow.Cells.Add(_matColUsedByRole.Key, d)
+      matRow.Cells.Add(_matColUsedByRole.Key, role)
 
-      matRow.Cells.Add(_matColUsedByObjectClass.Key, GetResolvedClassName(classRow, d))
+      matRow.Cells.Add(_matColUsedByObjectClass.Key, GetResolvedClassName(classRow, role))
 
       ' "Composite" is used only for material lists with more than one reference. Single materials
       ' and layers are "Layer".
@@ -560,9 +560,9 @@ Public Class ToolPopulateMaterialTable
 
       ' The structural flag is False when the class row's table lacks the column or when the value
       ' cannot be read.
-      Dim structuralColumnType As DataModel.ColumnBase = Nothing
+      Dim structuralColumn As DataModel.ColumnBase = Nothing
 
-      If Not classRow.Table.TryGetColumn("UNREADABLE_19910", structuralColumnType) Then
+      If Not classRow.Table.TryGetColumn("UNREADABLE_19910", structuralColumn) Then
 
          matRow.Cells.Add(_matColStructural.Key, False)
 
@@ -570,7 +570,7 @@ Public Class ToolPopulateMaterialTable
 
          Dim value As CellValues.BooleanValue = Nothing
 
-         If Not classRow.Helper.TryGetBooleanValue(structuralColumnType, value) Then
+         If Not classRow.Helper.TryGetBooleanValue(structuralColumn, value) Then
 
             matRow.Cells.Add(_matColStructural.Key, False)
 
@@ -860,17 +860,17 @@ Public Class ToolPopulateMaterialTable
 
       If Not TryGetIfcAreaColumn(row, column) Then Return False
 
-      Dim d As DataModel.Cell = row.Cells(column.Key)
+      Dim cell As DataModel.Cell = row.Cells(column.Key)
 
-      If Not d.HasNonEmptyValue Then Return False
+      If Not cell.HasNonEmptyValue Then Return False
 
-      value = DirectCast(d.Value, DataModel.CellValues.MeasureValue)
+      value = DirectCast(cell.Value, DataModel.CellValues.MeasureValue)
 
       ' A new value in square metres is returned instead of the cell's own value. For example,
       ' 1,500,000 mm² gives 1.5 m².
-      Dim ac As Double = UnitUtility.ConvertMeasureValue(value.Value, column.Unit, New AreaUnit(DimensionalUnitName.squareMeter))
+      Dim convertedValue As Double = UnitUtility.ConvertMeasureValue(value.Value, column.Unit, New AreaUnit(DimensionalUnitName.squareMeter))
 
-      value = New DataModel.CellValues.MeasureValue(ac)
+      value = New DataModel.CellValues.MeasureValue(convertedValue)
 
       Return True
 
@@ -890,15 +890,15 @@ Public Class ToolPopulateMaterialTable
          If DirectCast(columnView.ModelColumn, DataModel.Columns.MeasureValueColumn).UnitType <> UnitType.Volume Then Continue For
          If Libraries.DC.Identities.HasDatacubistIdentity(columnView.ModelColumn) Then Continue For
 
-         Dim d As DataModel.Cell = row.Cells.Item(columnView.Key)
+         Dim cell As DataModel.Cell = row.Cells.Item(columnView.Key)
 
-         If Not d.HasNonEmptyValue Then Return False
+         If Not cell.HasNonEmptyValue Then Return False
 
-         value = DirectCast(d.Value, DataModel.CellValues.MeasureValue)
+         value = DirectCast(cell.Value, DataModel.CellValues.MeasureValue)
 
-         Dim ac As Double = UnitUtility.ConvertMeasureValue(value.Value, DirectCast(columnView.ModelColumn, MeasureValueColumnBase).Unit, New VolumeUnit(DimensionalUnitName.cubicMeter))
+         Dim convertedValue As Double = UnitUtility.ConvertMeasureValue(value.Value, DirectCast(columnView.ModelColumn, MeasureValueColumnBase).Unit, New VolumeUnit(DimensionalUnitName.cubicMeter))
 
-         value = New DataModel.CellValues.MeasureValue(ac)
+         value = New DataModel.CellValues.MeasureValue(convertedValue)
 
          Return True
 
@@ -923,9 +923,9 @@ Public Class ToolPopulateMaterialTable
          ' Side effect: the broken-geometry cell of the material row is set to one marker when the
          ' computed value is empty and to the other when it is present. If the instance has no
          ' matching column, no marker is written, and Apply later fills a placeholder.
-         Dim d = instanceRow.Cells(columnView.Key)
+         Dim cell = instanceRow.Cells(columnView.Key)
 
-         If Not d.HasNonEmptyValue Then
+         If Not cell.HasNonEmptyValue Then
 
             materialRow.Cells.Add(_matColBrokenGeometry.Key, "UNREADABLE_20328")
             Return False
@@ -934,11 +934,11 @@ Public Class ToolPopulateMaterialTable
 
          materialRow.Cells.Add(_matColBrokenGeometry.Key, "UNREADABLE_1996")
 
-         value = DirectCast(d.Value, DataModel.CellValues.MeasureValue)
+         value = DirectCast(cell.Value, DataModel.CellValues.MeasureValue)
 
-         Dim ac As Double = UnitUtility.ConvertMeasureValue(value.Value, DirectCast(columnView.ModelColumn, MeasureValueColumnBase).Unit, New AreaUnit(DimensionalUnitName.squareMeter))
+         Dim convertedValue As Double = UnitUtility.ConvertMeasureValue(value.Value, DirectCast(columnView.ModelColumn, MeasureValueColumnBase).Unit, New AreaUnit(DimensionalUnitName.squareMeter))
 
-         value = New DataModel.CellValues.MeasureValue(ac)
+         value = New DataModel.CellValues.MeasureValue(convertedValue)
 
          Return True
 
@@ -960,10 +960,10 @@ Public Class ToolPopulateMaterialTable
          If DirectCast(columnView.ModelColumn, DataModel.Columns.MeasureValueColumn).UnitType <> UnitType.Volume Then Continue For
          If Not Libraries.DC.Identities.HasDatacubistIdentity(columnView.ModelColumn) Then Continue For
 
-         Dim d = instanceRow.Cells(columnView.Key)
+         Dim cell = instanceRow.Cells(columnView.Key)
 
          ' Same marker side effect as in TryGetDatacubistAreaInM2.
-         If Not d.HasNonEmptyValue Then
+         If Not cell.HasNonEmptyValue Then
 
             materialRow.Cells.Add(_matColBrokenGeometry.Key, "UNREADABLE_20328")
             Return False
@@ -972,11 +972,11 @@ Public Class ToolPopulateMaterialTable
 
          materialRow.Cells.Add(_matColBrokenGeometry.Key, "UNREADABLE_1996")
 
-         value = DirectCast(d.Value, DataModel.CellValues.MeasureValue)
+         value = DirectCast(cell.Value, DataModel.CellValues.MeasureValue)
 
-         Dim ac As Double = UnitUtility.ConvertMeasureValue(value.Value, DirectCast(columnView.ModelColumn, MeasureValueColumnBase).Unit, New VolumeUnit(DimensionalUnitName.cubicMeter))
+         Dim convertedValue As Double = UnitUtility.ConvertMeasureValue(value.Value, DirectCast(columnView.ModelColumn, MeasureValueColumnBase).Unit, New VolumeUnit(DimensionalUnitName.cubicMeter))
 
-         value = New DataModel.CellValues.MeasureValue(ac)
+         value = New DataModel.CellValues.MeasureValue(convertedValue)
 
          Return True
 
@@ -1241,15 +1241,15 @@ Public Class ToolPopulateMaterialTable
       ' A missing type row is accepted and simply yields no role.
       If item Is Nothing Then Return False
 
-      For Each cElem As DataModel.ColumnBase In item.Table.Columns
+      For Each column As DataModel.ColumnBase In item.Table.Columns
 
-         If cElem.ColumnType <> ColumnType.Reference Then Continue For
+         If column.ColumnType <> ColumnType.Reference Then Continue For
 
-         For Each id In cElem.Identities
+         For Each id In column.Identities
 
             ' Only reference columns carrying this identity name are read, and the first non-empty
             ' string is used.
-            If id.Name <> "forLayerSet@IfcMaterialLayerSetUsage" OrElse Not item.Helper.TryGetString(cElem, strValue) Then Continue For
+            If id.Name <> "forLayerSet@IfcMaterialLayerSetUsage" OrElse Not item.Helper.TryGetString(column, strValue) Then Continue For
 
             If Not String.IsNullOrEmpty(strValue) Then
 

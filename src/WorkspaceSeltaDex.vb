@@ -70,41 +70,39 @@ Public Class WorkspaceSeltaDex
                 Dim documentPaletteSize As Integer = 65
                 Dim paletteType As New Guid("{099254B9-A4D0-476c-983D-F2A9BE8B79A5}")
 
-                ' Despite the variable name, this panel is added to the left area, and so is the
-                ' second panel below.
-                Dim rightSidePanel1 As WorkspacePalettePanel =
+                Dim leftSidePanel As WorkspacePalettePanel =
                         New WorkspacePalettePanel(documentPaletteSize, paletteType)
-                _layout.AreaLeft.Panels.Add(rightSidePanel1)
+                _layout.AreaLeft.Panels.Add(leftSidePanel)
                 ' Initial extent of the whole left area, shared by both panels.
                 _layout.AreaLeft.InitialExtents.RelativeExtent = 30
 
                 ' Add palette configuration for each document type.
-                rightSidePanel1.PaletteConfiguration.Add("DocumentTypeIFC")
-                rightSidePanel1.PaletteConfiguration.Add("WorkspaceDocumentPalette")
-                rightSidePanel1.PaletteConfiguration.Add("DocumentTypeCityGML")
-                rightSidePanel1.PaletteConfiguration.Add("TasksEditorCanvas", "TasksEditorCanvasView")
-                rightSidePanel1.PaletteConfiguration.Add("PaletteKey1", "DocumentRelationsEditorCanvasView")
-                rightSidePanel1.PaletteConfiguration.Add("PaletteKey2", "PaletteType2")
-                rightSidePanel1.PaletteConfiguration.Add("PaletteKey3", "PaletteType3")
-                rightSidePanel1.PaletteConfiguration.Add("PaletteKey4", "PaletteType4")
-                rightSidePanel1.PaletteConfiguration.Add("PaletteKey5", "PaletteType5")
-                rightSidePanel1.PaletteConfiguration.Add("PaletteKey6", "PaletteType5")
+                leftSidePanel.PaletteConfiguration.Add("DocumentTypeIFC")
+                leftSidePanel.PaletteConfiguration.Add("WorkspaceDocumentPalette")
+                leftSidePanel.PaletteConfiguration.Add("DocumentTypeCityGML")
+                leftSidePanel.PaletteConfiguration.Add("TasksEditorCanvas", "TasksEditorCanvasView")
+                leftSidePanel.PaletteConfiguration.Add("PaletteKey1", "DocumentRelationsEditorCanvasView")
+                leftSidePanel.PaletteConfiguration.Add("PaletteKey2", "PaletteType2")
+                leftSidePanel.PaletteConfiguration.Add("PaletteKey3", "PaletteType3")
+                leftSidePanel.PaletteConfiguration.Add("PaletteKey4", "PaletteType4")
+                leftSidePanel.PaletteConfiguration.Add("PaletteKey5", "PaletteType5")
+                leftSidePanel.PaletteConfiguration.Add("PaletteKey6", "PaletteType5")
 
                 ' Reassigning the variable does not remove the first panel, which stays in
                 ' AreaLeft.Panels. This panel uses the same palette type GUID as the first.
-                rightSidePanel1 = New WorkspacePalettePanel(35, New Guid("{099254B9-A4D0-476c-983D-F2A9BE8B79A5}"))
-                _layout.AreaLeft.Panels.Add(rightSidePanel1)
+                leftSidePanel = New WorkspacePalettePanel(35, paletteType)
+                _layout.AreaLeft.Panels.Add(leftSidePanel)
 
                 ' This panel carries a subset of the first panel's keys, and some of them are
                 ' paired with different second arguments.
-                rightSidePanel1.PaletteConfiguration.Add("DocumentTypeIFC")
-                rightSidePanel1.PaletteConfiguration.Add("WorkspaceDocumentPalette")
-                rightSidePanel1.PaletteConfiguration.Add("DocumentTypeCityGML")
-                rightSidePanel1.PaletteConfiguration.Add("TasksEditorCanvas", "PaletteType3")
-                rightSidePanel1.PaletteConfiguration.Add("PaletteKey1", "TasksEditorCanvasView")
-                rightSidePanel1.PaletteConfiguration.Add("PaletteKey2", "PaletteType2")
-                rightSidePanel1.PaletteConfiguration.Add("PaletteKey3", "PaletteType3")
-                rightSidePanel1.PaletteConfiguration.Add("PaletteKey6", "PaletteType5")
+                leftSidePanel.PaletteConfiguration.Add("DocumentTypeIFC")
+                leftSidePanel.PaletteConfiguration.Add("WorkspaceDocumentPalette")
+                leftSidePanel.PaletteConfiguration.Add("DocumentTypeCityGML")
+                leftSidePanel.PaletteConfiguration.Add("TasksEditorCanvas", "PaletteType3")
+                leftSidePanel.PaletteConfiguration.Add("PaletteKey1", "TasksEditorCanvasView")
+                leftSidePanel.PaletteConfiguration.Add("PaletteKey2", "PaletteType2")
+                leftSidePanel.PaletteConfiguration.Add("PaletteKey3", "PaletteType3")
+                leftSidePanel.PaletteConfiguration.Add("PaletteKey6", "PaletteType5")
 
 
             End If

@@ -104,24 +104,24 @@ Public Class WorkspaceSeltaDexResults
 
                 ' Each GetOrAddNode call goes one level deeper: ControlSetups1, then
                 ' ControlSettings, then SimpleTreeView, then Type. The values set on
-                ' ctrlSetupsSettingsSiId are written at the end of that path.
+                ' typeNode are written at the end of that path.
                 Dim ctrlSetups As SettingsNode = _ctrlSetupsSettings.GetOrAddNode(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetups1)
                 Dim ctrlSettings As SettingsNode = ctrlSetups.GetOrAddNode(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSettings)
-                Dim ctrlSetupsSettingsSi As SettingsNode = ctrlSettings.GetOrAddNode(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_SimpleTreeView)
-                Dim ctrlSetupsSettingsSiId As SettingsNode = ctrlSetupsSettingsSi.GetOrAddNode(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_Type)
-                ctrlSetupsSettingsSiId.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_TypeName, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_Simplebim6_Core_Common_TemplateKeybindings_dll)
-                ctrlSetupsSettingsSiId.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_Id, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_SimpleTreeViewId)
-                ctrlSetupsSettingsSiId.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_DescriptionKey, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_DescriptionValue)
-                ctrlSetupsSettingsSiId.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetting4, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetting4Value)
-                ctrlSetupsSettingsSiId.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetting5, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_CanvasSetting8Value)
-                ctrlSetupsSettingsSiId.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetting6, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetting6Value)
-                ctrlSetupsSettingsSiId.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_CanvasSetting7, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_CanvasSetting7Value)
+                Dim simpleTreeView As SettingsNode = ctrlSettings.GetOrAddNode(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_SimpleTreeView)
+                Dim typeNode As SettingsNode = simpleTreeView.GetOrAddNode(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_Type)
+                typeNode.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_TypeName, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_Simplebim6_Core_Common_TemplateKeybindings_dll)
+                typeNode.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_Id, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_SimpleTreeViewId)
+                typeNode.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_DescriptionKey, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_DescriptionValue)
+                typeNode.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetting4, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetting4Value)
+                typeNode.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetting5, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_CanvasSetting8Value)
+                typeNode.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetting6, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ControlSetting6Value)
+                typeNode.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_CanvasSetting7, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_CanvasSetting7Value)
 
                 ' PanelSettings is added under the same ControlSettings node as SimpleTreeView,
                 ' making them siblings, not under ControlSetups1 directly.
-                Dim parent As SettingsNode = ctrlSettings.GetOrAddNode(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_PanelSettings)
-                Dim setupSettingsci As SettingsNode = parent.GetOrAddNode(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_PanelContent)
-                setupSettingsci.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ActiveCtrlSetupGuid, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ActiveCtrlSetupGuidValue)
+                Dim panelSettings As SettingsNode = ctrlSettings.GetOrAddNode(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_PanelSettings)
+                Dim panelContent As SettingsNode = panelSettings.GetOrAddNode(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_PanelContent)
+                panelContent.SetOrAddValue(My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ActiveCtrlSetupGuid, My.Resources.Seltator_simplebim6_Addon_SeltaDex_Workspaces_WorkspaceSeltaDexResults_ActiveCtrlSetupGuidValue)
             End If
             Return _layout
         End Get
