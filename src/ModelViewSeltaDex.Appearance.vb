@@ -38,31 +38,30 @@ Partial Public Class ModelViewSeltaDex
         undefinedFillColor = Drawing.Color.FromArgb(0, 125, 125, 125)
         ' The three-argument overload gives alpha 255, so defined materials get opaque green.
         groupFillColor = Drawing.Color.FromArgb(0, 255, 0)
-        Dim defaultColor As Drawing.Color = Drawing.Color.FromArgb(0, 125, 125, 125)
 
         For Each materialGroup As RowViewGroup In materialGroups
 
             Dim materialColor As Drawing.Color
-            Dim filteredRVC As RowViewCollection
+            Dim filteredRows As RowViewCollection
 
             If materialGroup.Name = Constants.NoDetails Then
                 materialColor = undefinedFillColor
             Else
                 materialColor = groupFillColor
             End If
-            filteredRVC = New RowViewCollection(materialGroup.FilteredInRows)
+            filteredRows = New RowViewCollection(materialGroup.FilteredInRows)
 
             ' Groups with no filtered-in rows add nothing to the dictionary.
-            If Not filteredRVC Is Nothing AndAlso filteredRVC.Count > 0 Then
+            If Not filteredRows Is Nothing AndAlso filteredRows.Count > 0 Then
 
                 ' Groups sharing a colour are merged into one collection, so at most two
                 ' colours are applied, each with a single command.
                 If colorDict.ContainsKey(materialColor) Then
-                    colorDict(materialColor).Merge(filteredRVC)
+                    colorDict(materialColor).Merge(filteredRows)
                 Else
-                    Dim fvc As New RowViewCollection
-                    fvc.Merge(filteredRVC)
-                    colorDict.Add(materialColor, fvc)
+                    Dim rows As New RowViewCollection
+                    rows.Merge(filteredRows)
+                    colorDict.Add(materialColor, rows)
                 End If
             End If
         Next
@@ -78,7 +77,7 @@ Partial Public Class ModelViewSeltaDex
                 ' Only the undefined colour has alpha 0; its objects get the grey default
                 ' colour at 50% transparency instead.
                 If objectColor.A = 0 Then
-                    SetColor(modelview, objectsCollection, defaultColor, New Transparency(TransparencyType.Transparent50))
+                    SetColor(modelview, objectsCollection, undefinedFillColor, New Transparency(TransparencyType.Transparent50))
                 Else
                     Me.SetColor(modelview, objectsCollection, objectColor, Nothing)
                 End If
@@ -143,35 +142,35 @@ Partial Public Class ModelViewSeltaDex
     ''' </summary>
     Private Sub ResetAppearances(modelview As ModelView)
 
-        Dim materialRowsByAppereances As Dictionary(Of Appearance3D, RowViewCollection)
-        materialRowsByAppereances = New Dictionary(Of Appearance3D, RowViewCollection)
+        Dim rowsByAppearance As Dictionary(Of Appearance3D, RowViewCollection)
+        rowsByAppearance = New Dictionary(Of Appearance3D, RowViewCollection)
 
         Dim instanceAppearance As Appearance3D
 
         For Each tv As Datacubist.simplebim.Developer.Core.DataCube.DataModelView.TableView In modelview.InScopeTables
 
-            Dim tempA3D As Appearance3D = Nothing
+            Dim tableAppearance As Appearance3D = Nothing
 
             If tv.ModelTable.HasAppearance3DOverride Then
-                tempA3D = tv.ModelTable.Appearance3DOverride
+                tableAppearance = tv.ModelTable.Appearance3DOverride
             End If
 
-            For Each rVi As Datacubist.simplebim.Developer.Core.DataCube.DataModelView.RowView In tv.InScopeRows
+            For Each rowView As Datacubist.simplebim.Developer.Core.DataCube.DataModelView.RowView In tv.InScopeRows
 
                 instanceAppearance = Nothing
 
-                If rVi.ModelRow.HasAppearance3DOverride Then
-                    instanceAppearance = rVi.ModelRow.Appearance3DOverride
+                If rowView.ModelRow.HasAppearance3DOverride Then
+                    instanceAppearance = rowView.ModelRow.Appearance3DOverride
                 Else
-                    If Not tempA3D Is Nothing Then
+                    If Not tableAppearance Is Nothing Then
                         ' Rows are grouped by appearance, so one command is issued for each
                         ' distinct appearance.
-                        If materialRowsByAppereances.ContainsKey(tempA3D) Then
-                            materialRowsByAppereances(tempA3D).Add(rVi)
+                        If rowsByAppearance.ContainsKey(tableAppearance) Then
+                            rowsByAppearance(tableAppearance).Add(rowView)
                         Else
-                            Dim tempRVC As New RowViewCollection
-                            tempRVC.Add(rVi)
-                            materialRowsByAppereances.Add(tempA3D, tempRVC)
+                            Dim rows As New RowViewCollection
+                            rows.Add(rowView)
+                            rowsByAppearance.Add(tableAppearance, rows)
                         End If
                     End If
                     ' The table override has been handled, so the row-override grouping below
@@ -179,23 +178,23 @@ Partial Public Class ModelViewSeltaDex
                     Continue For
                 End If
 
-                If materialRowsByAppereances.ContainsKey(instanceAppearance) Then
-                    materialRowsByAppereances(instanceAppearance).Add(rVi)
+                If rowsByAppearance.ContainsKey(instanceAppearance) Then
+                    rowsByAppearance(instanceAppearance).Add(rowView)
                 Else
-                    Dim tempRVC As New RowViewCollection
-                    tempRVC.Add(rVi)
-                    materialRowsByAppereances.Add(instanceAppearance, tempRVC)
+                    Dim rows As New RowViewCollection
+                    rows.Add(rowView)
+                    rowsByAppearance.Add(instanceAppearance, rows)
                 End If
             Next
         Next
 
         ' With no overrides, no undo scope is opened and events are not suspended.
-        If materialRowsByAppereances.Count > 0 Then
+        If rowsByAppearance.Count > 0 Then
             modelview.SuspendEvents(True)
             CommandEngine.Create.BeginUndoScope()
 
-            For Each visStyle As Appearance3D In materialRowsByAppereances.Keys
-                Dim setAppearance As New SetRowViewAppearance(materialRowsByAppereances(visStyle), visStyle.Color, visStyle.Transparency)
+            For Each appearance As Appearance3D In rowsByAppearance.Keys
+                Dim setAppearance As New SetRowViewAppearance(rowsByAppearance(appearance), appearance.Color, appearance.Transparency)
                 CommandEngine.Create.DoModelViewCommandWithUndo(modelview, setAppearance)
             Next
             CommandEngine.Create.EndUndoScope()
@@ -205,7 +204,7 @@ Partial Public Class ModelViewSeltaDex
 
     Private Sub ExportToExcel()
 
-        Dim eerror As Exception = Nothing
+        Dim exportError As Exception = Nothing
 
         Dim sfd As New SaveFileDialog()
 
@@ -221,7 +220,7 @@ Partial Public Class ModelViewSeltaDex
         If sfd.ShowDialog = DialogResult.OK Then
             Dim fileName As String = sfd.FileName
 
-            If ExportToExcelFile(fileName, eerror) Then
+            If ExportToExcelFile(fileName, exportError) Then
                 Messages.ShowInfo(sfd.Title, "Export to excel file completed.", Broker.Frame)
             Else
                 Messages.ShowError(sfd.Title, "Failed to export to excel file.", Broker.Frame)

@@ -20,7 +20,6 @@ Partial Public Class ModelViewSeltaDex
     Private Function TrySelectObjectsFromGroup(ByVal propertyIdentity As IdentityBase, ByVal percentage As Double, ByVal fromTop As Boolean) As Boolean
 
         Dim minValue = Double.MinValue
-        Dim minColor = Color.FromArgb(0, 255, 255)
         Dim selectTop As Boolean = True
         Dim total = 0.0
         Dim highestValue As Double
@@ -152,18 +151,17 @@ Partial Public Class ModelViewSeltaDex
         Dim minValue As Double
         Dim clusterMin As Double()
         Dim groups As ReadOnlyCollection(Of RowViewGroup)
-        Dim globalCount As Integer
+        Dim countPerCluster As Integer
         Dim valuesTotal As Double
         Dim uniqueValues As List(Of Double)
         Dim runningTotal As Double
         Dim previousValue As Double
         Dim index As Integer
         Dim clusterColor As Color
-        Dim itemBoard1, itemBoard2, itemBoard3, itemBoard4 As ColorLookUpTableItem
+        Dim greenLookup, yellowLookup, orangeLookup, redLookup As ColorLookUpTableItem
 
         first = True
         emptyValue = Double.MinValue
-        Dim minColor = Color.FromArgb(0, 255, 255)
         valuesTotal = 0
         uniqueValues = New List(Of Double)
 
@@ -216,7 +214,7 @@ Partial Public Class ModelViewSeltaDex
         uniqueValues.Sort()
 
         ' Values per quartile. For 10 distinct values, 2.5 rounds to even, giving 2.
-        globalCount = CInt(Math.Round(uniqueValues.Count / 4, 0))
+        countPerCluster = CInt(Math.Round(uniqueValues.Count / 4, 0))
         i = 0
         clusterIndex = 1
         clusterMin = New Double(3) {}
@@ -232,7 +230,6 @@ Partial Public Class ModelViewSeltaDex
         clusterMax(2) = maxValue
         clusterMax(3) = maxValue
 
-        previousValue = 0
         ' With no group carrying the property the list is empty and this gives 0.
         previousValue = uniqueValues.FirstOrDefault()
 
@@ -244,9 +241,9 @@ Partial Public Class ModelViewSeltaDex
             'TWO
             Dim middleBorder = valuesTotal * 0.5
             'THREE
-            Dim groupBorder = valuesTotal * 0.8
+            Dim highBorder = valuesTotal * 0.8
             'FOUR ... valuesTotal
-            Dim otherBorder As Double() = {lowBorder, middleBorder, groupBorder, valuesTotal * 1.0}
+            Dim borders As Double() = {lowBorder, middleBorder, highBorder, valuesTotal * 1.0}
 
             ' Borders lie at 33%, 50%, 80% and 100% of the summed values.
             runningTotal = 0
@@ -261,7 +258,7 @@ Partial Public Class ModelViewSeltaDex
                 End If
 
                 runningTotal += currentValue
-                If runningTotal > otherBorder(clusterIndex) Then
+                If runningTotal > borders(clusterIndex) Then
                     clusterMin(clusterIndex) = currentValue
                     clusterMax(clusterIndex) = previousValue
                     clusterIndex += 1
@@ -270,20 +267,20 @@ Partial Public Class ModelViewSeltaDex
             Next
 
             'GET THE VALUES THAT ARES BELOW THE LIMIT AND ABOVE < 33 50 80 100 >
-            itemBoard1 = New ColorLookUpTableItem(minValue, clusterMax(0), globalCount, Color.FromArgb(118, 205, 2), Color.FromArgb(223, 254, 0)) 'Green
+            greenLookup = New ColorLookUpTableItem(minValue, clusterMax(0), countPerCluster, Color.FromArgb(118, 205, 2), Color.FromArgb(223, 254, 0))
             ' Green, yellow and orange all start at minValue. The loop below takes the first
             ' lookup that matches, so a value lands in the lowest cluster whose upper border
             ' covers it.
-            itemBoard2 = New ColorLookUpTableItem(minValue, clusterMax(1), globalCount, Color.FromArgb(255, 215, 5), Color.FromArgb(254, 176, 5)) 'Yellow
-            itemBoard3 = New ColorLookUpTableItem(minValue, clusterMax(2), globalCount, Color.FromArgb(234, 121, 3), Color.FromArgb(255, 93, 0)) 'Orange
-            itemBoard4 = New ColorLookUpTableItem(clusterMin(2), maxValue, globalCount, Color.FromArgb(217, 61, 0), Color.FromArgb(218, 0, 0)) 'Red
+            yellowLookup = New ColorLookUpTableItem(minValue, clusterMax(1), countPerCluster, Color.FromArgb(255, 215, 5), Color.FromArgb(254, 176, 5))
+            orangeLookup = New ColorLookUpTableItem(minValue, clusterMax(2), countPerCluster, Color.FromArgb(234, 121, 3), Color.FromArgb(255, 93, 0))
+            redLookup = New ColorLookUpTableItem(clusterMin(2), maxValue, countPerCluster, Color.FromArgb(217, 61, 0), Color.FromArgb(218, 0, 0))
 
         Else
             'get using median
             For Each currentValue In uniqueValues
-                ' For 8 sorted values, globalCount is 2. Borders fall after positions 2, 4 and
-                ' 6, giving green 0 to 2, yellow 3 to 4, orange 5 to 6 and red from 7.
-                If i > globalCount * clusterIndex Then
+                ' For 8 sorted values, countPerCluster is 2. Borders fall after positions 2, 4
+                ' and 6, giving green 0 to 2, yellow 3 to 4, orange 5 to 6 and red from 7.
+                If i > countPerCluster * clusterIndex Then
                     clusterMin(clusterIndex - 1) = currentValue
                     clusterMax(clusterIndex - 1) = previousValue
                     clusterIndex += 1
@@ -292,14 +289,14 @@ Partial Public Class ModelViewSeltaDex
                 i += 1
             Next
 
-            itemBoard1 = New ColorLookUpTableItem(minValue, clusterMax(0), globalCount, Color.FromArgb(118, 205, 2), Color.FromArgb(223, 254, 0)) 'Green
-            itemBoard2 = New ColorLookUpTableItem(clusterMin(0), clusterMax(1), globalCount, Color.FromArgb(255, 215, 5), Color.FromArgb(254, 176, 5)) 'Yellow
-            itemBoard3 = New ColorLookUpTableItem(clusterMin(1), clusterMax(2), globalCount, Color.FromArgb(234, 121, 3), Color.FromArgb(255, 93, 0)) 'Orange
-            itemBoard4 = New ColorLookUpTableItem(clusterMin(2), maxValue, globalCount, Color.FromArgb(217, 61, 0), Color.FromArgb(218, 0, 0)) 'Red
+            greenLookup = New ColorLookUpTableItem(minValue, clusterMax(0), countPerCluster, Color.FromArgb(118, 205, 2), Color.FromArgb(223, 254, 0))
+            yellowLookup = New ColorLookUpTableItem(clusterMin(0), clusterMax(1), countPerCluster, Color.FromArgb(255, 215, 5), Color.FromArgb(254, 176, 5))
+            orangeLookup = New ColorLookUpTableItem(clusterMin(1), clusterMax(2), countPerCluster, Color.FromArgb(234, 121, 3), Color.FromArgb(255, 93, 0))
+            redLookup = New ColorLookUpTableItem(clusterMin(2), maxValue, countPerCluster, Color.FromArgb(217, 61, 0), Color.FromArgb(218, 0, 0))
         End If
 
         'SET COLORS
-        allColorLookUps = {itemBoard1, itemBoard2, itemBoard3, itemBoard4}
+        allColorLookUps = {greenLookup, yellowLookup, orangeLookup, redLookup}
 
         ' Events are held back and every property write joins one undo scope, so the whole
         ' assignment undoes as a single step. These calls pair with EndUndoScope and
@@ -324,7 +321,7 @@ Partial Public Class ModelViewSeltaDex
                     Dim filteredRows = New RowViewCollection(group.FilteredInRows)
 
                     'Check on all rows
-                    If cellValue Is Nothing OrElse numericValue.Value = Double.MinValue Then
+                    If cellValue Is Nothing OrElse numericValue.Value = emptyValue Then
 
                         'CREATE COMMAND TO APPLY
                         Dim setGroupPropertyValueNULL As New DataCube.Commands.SetRowGroupPropertyValue(group.ModelGroup, setIdentity, New DataCube.DataModel.CellValues.StringValue(LookupString(7696)))

@@ -22,8 +22,6 @@ Partial Public Class ModelViewSeltaDex
 
     Protected Overrides Function HandleRibbonToolClick(key As String) As Boolean
 
-        Dim tool As IdentityBase = Nothing
-        Dim look As IdentityBase = Nothing
         Select Case key
 
             Case StringResources.StringTable.GetString(7092)
@@ -34,7 +32,7 @@ Partial Public Class ModelViewSeltaDex
                 TryUploadToWebService()
                 Return True
             Case StringResources.StringTable.GetString(3500)
-                GotoToWebSite()
+                GoToWebSite()
                 Return True
             Case StringResources.StringTable.GetString(3142)
                 ' This only stores the choice. Nothing else happens on this click.
@@ -101,8 +99,8 @@ Partial Public Class ModelViewSeltaDex
                 TrySelectObjectsFromGroup(id, StringResources.StringTable.GetString(7510))
                 Return True
             Case StringResources.StringTable.GetString(5890)
-                tool = Me.ModelView.Cube.Identities(StringResources.StringTable.GetString(7398))
-                Me.TrySelectObjectsFromGroup(tool, StringResources.StringTable.GetString(7534))
+                Dim id As IdentityBase = Me.ModelView.Cube.Identities(StringResources.StringTable.GetString(7398))
+                Me.TrySelectObjectsFromGroup(id, StringResources.StringTable.GetString(7534))
 
             Case StringResources.StringTable.GetString(6102)
                 Dim id As IdentityBase = Me.ModelView.Cube.Identities(StringResources.StringTable.GetString(7302))
@@ -113,8 +111,8 @@ Partial Public Class ModelViewSeltaDex
                 Me.TrySelectObjectsFromGroup(id, StringResources.StringTable.GetString(6282))
 
             Case StringResources.StringTable.GetString(6392)
-                look = Me.ModelView.Cube.Identities(StringResources.StringTable.GetString(7302))
-                Me.TrySelectObjectsFromGroup(look, StringResources.StringTable.GetString(6440))
+                Dim id As IdentityBase = Me.ModelView.Cube.Identities(StringResources.StringTable.GetString(7302))
+                Me.TrySelectObjectsFromGroup(id, StringResources.StringTable.GetString(6440))
 
             Case Else
                 Return False
@@ -207,8 +205,8 @@ Partial Public Class ModelViewSeltaDex
                 If group.Name = StringResources.StringTable.GetString(6282) Then Continue For
 
                 If group.HasFilteredInRows = True Then
-                    Dim funcs As New RowViewCollection(group.FilteredInRows)
-                    selectRows.Merge(funcs)
+                    Dim groupRows As New RowViewCollection(group.FilteredInRows)
+                    selectRows.Merge(groupRows)
                 End If
                 Continue For
             ElseIf group.Name <> StringResources.StringTable.GetString(6282) Then
@@ -216,8 +214,8 @@ Partial Public Class ModelViewSeltaDex
             End If
 
             If group.HasFilteredInRows Then
-                Dim funcs As New RowViewCollection(group.FilteredInRows)
-                selectRows.Merge(funcs)
+                Dim groupRows As New RowViewCollection(group.FilteredInRows)
+                selectRows.Merge(groupRows)
             End If
         Next
 
@@ -256,8 +254,8 @@ Partial Public Class ModelViewSeltaDex
 
                 If group.HasFilteredInRows = True Then
 
-                    Dim funcs As New RowViewCollection(group.FilteredInRows)
-                    selectRows.Merge(funcs)
+                    Dim groupRows As New RowViewCollection(group.FilteredInRows)
+                    selectRows.Merge(groupRows)
                 End If
 
             End If

@@ -156,7 +156,7 @@ Partial Public Class ModelViewSeltaDex
   ''' and rows with broken geometry are skipped.
   ''' </summary>
   Private Function FlattenMaterials() As List(Of MaterialSeltaDex)
-    Dim p As MaterialSeltaDex = Nothing
+    Dim existing As MaterialSeltaDex = Nothing
     Dim dict As New Dictionary(Of MaterialSeltaDex, MaterialSeltaDex)
     Dim material As MaterialSeltaDex
 
@@ -172,8 +172,8 @@ Partial Public Class ModelViewSeltaDex
     For Each row As RowView In tbl.InScopeRows
       material = New MaterialSeltaDex(row, materialColumns, _publishIfcQuantities)
       If Not material.HasBrokenGeometry Then
-        If dict.TryGetValue(material, p) Then
-          p.Add(material)
+        If dict.TryGetValue(material, existing) Then
+          existing.Add(material)
         Else
           dict.Add(material, material)
         End If
@@ -212,13 +212,12 @@ Partial Public Class ModelViewSeltaDex
     Dim cubeNameId As String = String.Format(OtherEltarixAddinResources.Filename_cube, myId)
     Dim cubeTempPath As String = String.Format(OtherEltarixAddinResources.Filename_fullpath, folder, cubeNameId)
 
-    ' A second GUID names the unzip path. Its string is also the id sent with the upload, separate
+    ' A second GUID names the results path. Its string is also the id sent with the upload, separate
     ' from the id in the spreadsheet file name.
     myId = Guid.NewGuid()
     Dim modifiedNameId As String = String.Format(OtherEltarixAddinResources.Filename_cube, myId)
 
-    Dim unzipFolder As String = String.Empty
-    unzipFolder = String.Format(OtherEltarixAddinResources.Filename_fullpath, folder, modifiedNameId)
+    Dim resultsPath As String = String.Format(OtherEltarixAddinResources.Filename_fullpath, folder, modifiedNameId)
 
     If Not ExportToExcelFile(cubeTempPath, errorCreatingExcel) Then
       Messages.ShowError(ModuleError, String.Format(OtherEltarixAddinResources.ProblemCreatingExcel, errorCreatingExcel.Message), Broker.Frame)
@@ -235,16 +234,16 @@ Partial Public Class ModelViewSeltaDex
       'open in browser
       Try
         Dim commitId As String = String.Empty
-        If TryUploadToWebServiceDirect(addonSettings, cubeTempPath, unzipFolder, cubeNameId, myId.ToString(), commitId) Then
+        If TryUploadToWebServiceDirect(addonSettings, cubeTempPath, resultsPath, cubeNameId, myId.ToString(), commitId) Then
 
           ' Stays empty when the model view table or its first row is missing. It is URL-encoded
           ' before it goes into the URL.
           Dim project As String = String.Empty
-          Dim TableModel As Table = Me.Model.Tables(Constants.SimplebimModelView)
-          If TableModel IsNot Nothing Then
-            If TableModel.Rows.Count > 0 Then
-              Dim RowModel As Row = TableModel.Rows.First
-              RowModel.Helper.TryGetString(Constants.SeltaDexProject, project)
+          Dim modelViewTable As Table = Me.Model.Tables(Constants.SimplebimModelView)
+          If modelViewTable IsNot Nothing Then
+            If modelViewTable.Rows.Count > 0 Then
+              Dim modelViewRow As Row = modelViewTable.Rows.First
+              modelViewRow.Helper.TryGetString(Constants.SeltaDexProject, project)
             End If
           End If
 
@@ -265,8 +264,8 @@ Partial Public Class ModelViewSeltaDex
           success = True
         End If
 
-      Catch error1 As Exception
-        Messages.ShowError(ModuleError, String.Format(OtherEltarixAddinResources.ProblemUploadingExcel, error1.Message), Broker.Frame)
+      Catch uploadError As Exception
+        Messages.ShowError(ModuleError, String.Format(OtherEltarixAddinResources.ProblemUploadingExcel, uploadError.Message), Broker.Frame)
       End Try
     End If
 
@@ -282,14 +281,14 @@ Partial Public Class ModelViewSeltaDex
     Dim errorCreatingExcel As Exception = Nothing
     Dim success As Boolean
 
-    Dim cubeId As String = DataCube.Cube.GetTempFolder(True)
+    Dim tempFolder As String = DataCube.Cube.GetTempFolder(True)
 
-    Dim unzipFolder As String = String.Format(OtherEltarixAddinResources.TempFolder, cubeId, OptimiWebServiceAPI.OneClickAppId)
+    Dim folder As String = String.Format(OtherEltarixAddinResources.TempFolder, tempFolder, OptimiWebServiceAPI.OneClickAppId)
 
 
-    CreateFolderIfMissing(unzipFolder, True)
-    If Not Directory.Exists(unzipFolder) Then
-      Messages.ShowError(ModuleError, String.Format(OtherEltarixAddinResources.FailedToCreateFolder, unzipFolder), Broker.Frame)
+    CreateFolderIfMissing(folder, True)
+    If Not Directory.Exists(folder) Then
+      Messages.ShowError(ModuleError, String.Format(OtherEltarixAddinResources.FailedToCreateFolder, folder), Broker.Frame)
       ' Exit Function returns the default False.
       Exit Function
     End If
@@ -297,14 +296,13 @@ Partial Public Class ModelViewSeltaDex
 
     Dim myId As Guid = Guid.NewGuid()
     Dim cubeNameId As String = String.Format(OtherEltarixAddinResources.Filename_cube, myId)
-    Dim cubeTempPath As String = String.Format(OtherEltarixAddinResources.Filename_fullpath, unzipFolder, cubeNameId)
+    Dim cubeTempPath As String = String.Format(OtherEltarixAddinResources.Filename_fullpath, folder, cubeNameId)
 
 
     myId = Guid.NewGuid()
     Dim modifiedNameId As String = String.Format(OtherEltarixAddinResources.Filename_cube, myId)
 
-    Dim modifiedUnzipPath As String = String.Empty
-    modifiedUnzipPath = String.Format(OtherEltarixAddinResources.Filename_fullpath, unzipFolder, modifiedNameId)
+    Dim resultsPath As String = String.Format(OtherEltarixAddinResources.Filename_fullpath, folder, modifiedNameId)
 
     If Not ExportToExcelFile(cubeTempPath, errorCreatingExcel) Then
       Messages.ShowError(ModuleError, String.Format(OtherEltarixAddinResources.ProblemCreatingExcel, errorCreatingExcel.Message), Broker.Frame)
@@ -322,13 +320,13 @@ Partial Public Class ModelViewSeltaDex
 
         Dim responseCommit As String = String.Empty
 
-        If TryUploadToWebServiceDirectWithDownload(appSettings, cubeTempPath, modifiedUnzipPath, cubeNameId, myId.ToString(), login, trackProgress, responseCommit) Then
+        If TryUploadToWebServiceDirectWithDownload(appSettings, cubeTempPath, resultsPath, cubeNameId, myId.ToString(), login, trackProgress, responseCommit) Then
           success = True
 
         End If
 
-      Catch exQuick As Exception
-        Messages.ShowError(ModuleError, String.Format(OtherEltarixAddinResources.ProblemUploadingExcel, exQuick.Message), Broker.Frame)
+      Catch uploadError As Exception
+        Messages.ShowError(ModuleError, String.Format(OtherEltarixAddinResources.ProblemUploadingExcel, uploadError.Message), Broker.Frame)
       End Try
     End If
 

@@ -91,22 +91,22 @@ Partial Public Class ModelViewSeltaDex
             Return
         End Try
 
-        Dim matClassfication = GetOrAddResultsClassification()
+        Dim resultsClassification = GetOrAddResultsClassification()
         Dim classificationTitleParameter = ModelView.Cube.Identities(Parameter.TypeClassificationName)
-        Dim matClass As IdentityBase = ModelView.Cube.Identities(Parameter.IfcMaterial)
+        Dim materialParameter As IdentityBase = ModelView.Cube.Identities(Parameter.IfcMaterial)
         Dim descriptionParameter = ModelView.Cube.Identities(Parameter.Description)
-        Dim _idParameter = ModelView.Cube.Identities(Parameter.CUID)
-        Dim eta = ModelView.Cube.Identities(Parameter.OneClickMaterialDescription)
+        Dim idParameter = ModelView.Cube.Identities(Parameter.CUID)
+        Dim materialDescriptionParameter = ModelView.Cube.Identities(Parameter.OneClickMaterialDescription)
 
         Dim absIdentity As IdentityBase = ModelView.Cube.Identities(Parameter.Result_Absolute_Weight_kg_per_A1_A3)
         Dim VolumetricIdentity As IdentityBase = ModelView.Cube.Identities(Parameter.Result_Absolute_Weight_kg_per_A1_A3_per_m3)
-        Dim WeigthIdentity As IdentityBase = ModelView.Cube.Identities(Parameter.Weight_kg)
+        Dim WeightIdentity As IdentityBase = ModelView.Cube.Identities(Parameter.Weight_kg)
         Dim VerifiedProductIdentity As IdentityBase = ModelView.Cube.Identities(Parameter.VerifiedEPDId)
         Dim AreaIdentity As IdentityBase = ModelView.Cube.Identities(Parameter.Result_Absolute_Weight_kg_per_A1_A3_per_m2)
 
         ' Result groups from an earlier import are removed, so a re-import replaces them
         ' instead of adding duplicates.
-        Dim resultGroups = _model.Groups.GetGroupsByClassification(matClassfication, True)
+        Dim resultGroups = _model.Groups.GetGroupsByClassification(resultsClassification, True)
 
         ' The groups are copied to a list first, so removing them does not change the sequence
         ' being enumerated.
@@ -138,12 +138,12 @@ Partial Public Class ModelViewSeltaDex
             ' This collects every row matched by any result. It is used below to find the
             ' in-scope materials that no result claims.
             allMaterialRows.Merge(materialRows)
-            resultGroup = _model.Groups.Add(res.Name(_model.LengthUnit), Datacubist.simplebim.Developer.Core.DataCube.DataModel.RowGroupType.Manual, matClassfication)
+            resultGroup = _model.Groups.Add(res.Name(_model.LengthUnit), Datacubist.simplebim.Developer.Core.DataCube.DataModel.RowGroupType.Manual, resultsClassification)
 
             DirectCast(resultGroup, Datacubist.simplebim.Developer.Core.DataCube.DataModel.ManualRowGroup).SetRows(materialRows)
 
             resultGroup.GroupProperties.TrySetValue(classificationTitleParameter, New Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues.StringValue(res.Class))
-            resultGroup.GroupProperties.TrySetValue(matClass, New Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues.StringValue(res.IfcMaterial))
+            resultGroup.GroupProperties.TrySetValue(materialParameter, New Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues.StringValue(res.IfcMaterial))
 
             MaterialHasThickness(res)
 
@@ -188,10 +188,10 @@ Partial Public Class ModelViewSeltaDex
 
         ' The extra group is created only when at least one row is left over.
         If inScopeRows.Count > 0 Then
-            resultGroup = _model.Groups.Add(Parameter.InScopeGroup, Datacubist.simplebim.Developer.Core.DataCube.DataModel.RowGroupType.Manual, matClassfication)
+            resultGroup = _model.Groups.Add(Parameter.InScopeGroup, Datacubist.simplebim.Developer.Core.DataCube.DataModel.RowGroupType.Manual, resultsClassification)
             DirectCast(resultGroup, Datacubist.simplebim.Developer.Core.DataCube.DataModel.ManualRowGroup).SetRows(inScopeRows)
             resultGroup.GroupProperties.TrySetValue(classificationTitleParameter, New Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues.StringValue(ValueConstants.MaterialResults.Results))
-            resultGroup.GroupProperties.TrySetValue(matClass, New Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues.StringValue(ValueConstants.MaterialResults.Results))
+            resultGroup.GroupProperties.TrySetValue(materialParameter, New Datacubist.simplebim.Developer.Core.DataCube.DataModel.CellValues.StringValue(ValueConstants.MaterialResults.Results))
 
             resultView = InScopeGroups.Add(resultGroup)
             FilteredInGroups.Add(resultView)

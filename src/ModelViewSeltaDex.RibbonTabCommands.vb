@@ -45,19 +45,19 @@ Partial Public Class ModelViewSeltaDex
       Case LookupString(3268)
         TryUploadToWebService()
       Case LookupString(3500)
-        GotoToWebSite()
+        GoToWebSite()
       Case LookupString(3142)
         _publishIfcQuantities = True
       Case LookupString(3030)
         _publishIfcQuantities = False
       Case LookupString(4072)
-        Dim identitySel = ModelView.Cube.Identities(LookupString(11478))
+        Dim results = ModelView.Cube.Identities(LookupString(11478))
         ShowAllObjects()
-        VisualizeResults(Me, identitySel, True)
+        VisualizeResults(Me, results, True)
       Case LookupString(4276)
-        Dim identitySel = ModelView.Cube.Identities(LookupString(7250))
+        Dim results = ModelView.Cube.Identities(LookupString(7250))
         ShowAllObjects()
-        VisualizeResults(Me, identitySel, False)
+        VisualizeResults(Me, results, False)
       Case LookupString(4500)
         Dim subjectIdentity = ModelView.Cube.Identities(LookupString(7302))
         ShowAllObjects()
@@ -95,55 +95,49 @@ Partial Public Class ModelViewSeltaDex
       Case LookupString(4832)
         Dim results = ModelView.Cube.Identities(LookupString(11478))
         VisualizeResults(Me, results, True)
-        Dim objects = ModelView.Cube.Identities(LookupString(11478))
         ' Results are coloured first, then objects are picked from the same results identity; the
         ' number is the value handed to the selection for this command.
-        TrySelectObjectsFromGroup(objects, 0.33, True)
+        TrySelectObjectsFromGroup(results, 0.33, True)
       Case LookupString(4982)
         Dim results = ModelView.Cube.Identities(LookupString(11478))
         VisualizeResults(Me, results, True)
-        Dim objects = ModelView.Cube.Identities(LookupString(11478))
-        TrySelectObjectsFromGroup(objects, 0.5, True)
+        TrySelectObjectsFromGroup(results, 0.5, True)
       Case LookupString(5182)
-        Dim materialProj = ModelView.Cube.Identities(LookupString(11478))
-        VisualizeResults(Me, materialProj, True)
-        Dim materialProjection = ModelView.Cube.Identities(LookupString(11478))
-        TrySelectObjectsFromGroup(materialProjection, 0.8, True)
+        Dim results = ModelView.Cube.Identities(LookupString(11478))
+        VisualizeResults(Me, results, True)
+        TrySelectObjectsFromGroup(results, 0.8, True)
       Case LookupString(5380)
-        Dim materialProj = ModelView.Cube.Identities(LookupString(11478))
-        VisualizeResults(Me, materialProj, True)
-        Dim materialProjection = ModelView.Cube.Identities(LookupString(11478))
+        Dim results = ModelView.Cube.Identities(LookupString(11478))
+        VisualizeResults(Me, results, True)
         ' Same value as the previous command; only the final flag differs.
-        TrySelectObjectsFromGroup(materialProjection, 0.8, False)
+        TrySelectObjectsFromGroup(results, 0.8, False)
       Case LookupString(5764)
-        Dim materialProj = ModelView.Cube.Identities(LookupString(7250))
-        VisualizeResults(Me, materialProj, False)
+        Dim results = ModelView.Cube.Identities(LookupString(7250))
+        VisualizeResults(Me, results, False)
         Dim category = ModelView.Cube.Identities(LookupString(7398))
         TrySelectObjectsFromGroup(category, LookupString(7466))
       Case LookupString(5814)
-        Dim materialProj = ModelView.Cube.Identities(LookupString(7250))
-        VisualizeResults(Me, materialProj, False)
+        Dim results = ModelView.Cube.Identities(LookupString(7250))
+        VisualizeResults(Me, results, False)
         Dim category = ModelView.Cube.Identities(LookupString(7398))
         TrySelectObjectsFromGroup(category, LookupString(7484))
       Case LookupString(5852)
-        Dim materialProj = ModelView.Cube.Identities(LookupString(7250))
-        VisualizeResults(Me, materialProj, False)
+        Dim results = ModelView.Cube.Identities(LookupString(7250))
+        VisualizeResults(Me, results, False)
         Dim category = ModelView.Cube.Identities(LookupString(7398))
         TrySelectObjectsFromGroup(category, LookupString(7510))
       Case LookupString(5890)
-        Dim materialProj = ModelView.Cube.Identities(LookupString(7250))
-        VisualizeResults(Me, materialProj, False)
+        Dim results = ModelView.Cube.Identities(LookupString(7250))
+        VisualizeResults(Me, results, False)
         Dim category = ModelView.Cube.Identities(LookupString(7398))
         TrySelectObjectsFromGroup(category, LookupString(7534))
       Case LookupString(6102)
         Dim subjectIdentity = ModelView.Cube.Identities(LookupString(7302))
         VisualizeEnumeration(Me, subjectIdentity)
-        Dim objects = ModelView.Cube.Identities(LookupString(7302))
         TrySelectObjectsBasedOnSuccess(True)
       Case LookupString(6238)
         Dim subjectIdentity = ModelView.Cube.Identities(LookupString(7302))
         VisualizeEnumeration(Me, subjectIdentity)
-        Dim objects = ModelView.Cube.Identities(LookupString(7302))
         TrySelectObjectsBasedOnSuccess(False)
       Case LookupString(14830)
         ' Only one material browser at a time; the Closed handler clears this field so the command
@@ -189,7 +183,7 @@ Partial Public Class ModelViewSeltaDex
   ''' </summary>
   Private Function GetOrAddResultsClassification() As ClassificationBase
     Dim resultsClassification As ClassificationBase = Nothing
-    Dim columns As RowGroupCategory = Nothing
+    Dim category As RowGroupCategory = Nothing
     Dim groupClassification = Classifications.AddGroupCategoryClassification(_model)
     ' The classification is looked up by key and only added when missing, so repeated calls reuse
     ' the same one.
@@ -209,17 +203,17 @@ Partial Public Class ModelViewSeltaDex
 
     ' Columns are added only when the category does not exist yet. If the first text identity is
     ' missing, no category is created and the classification is returned without one.
-    If Not _model.GroupCategories.TryGetCategory(resultsClassification, columns) AndAlso firstTextCol IsNot Nothing Then
-      columns = _model.GroupCategories.Add(resultsClassification)
+    If Not _model.GroupCategories.TryGetCategory(resultsClassification, category) AndAlso firstTextCol IsNot Nothing Then
+      category = _model.GroupCategories.Add(resultsClassification)
       ' Columns are added in this order; a category made on an earlier call keeps its columns as
       ' they were.
-      columns.Properties.Add(firstTextCol, ColumnType.Text, AggregationType.None)
-      columns.Properties.Add(secondTextCol, ColumnType.Text, AggregationType.None)
-      columns.Properties.Add(firstNumericCol, ColumnType.Numeric, AggregationType.None)
-      columns.Properties.Add(secondNumericCol, ColumnType.Numeric, AggregationType.None)
-      columns.Properties.Add(thirdNumericCol, ColumnType.Numeric, AggregationType.None)
-      columns.Properties.Add(fourthTextCol, ColumnType.Text, AggregationType.None)
-      columns.Properties.Add(thirdTextCol, ColumnType.Text, AggregationType.None)
+      category.Properties.Add(firstTextCol, ColumnType.Text, AggregationType.None)
+      category.Properties.Add(secondTextCol, ColumnType.Text, AggregationType.None)
+      category.Properties.Add(firstNumericCol, ColumnType.Numeric, AggregationType.None)
+      category.Properties.Add(secondNumericCol, ColumnType.Numeric, AggregationType.None)
+      category.Properties.Add(thirdNumericCol, ColumnType.Numeric, AggregationType.None)
+      category.Properties.Add(fourthTextCol, ColumnType.Text, AggregationType.None)
+      category.Properties.Add(thirdTextCol, ColumnType.Text, AggregationType.None)
     End If
 
     Return resultsClassification

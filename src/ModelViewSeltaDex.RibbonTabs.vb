@@ -79,11 +79,11 @@ Partial Public Class ModelViewSeltaDex
         Dim seltaDexSettings = New OneClickSettings
         ' The settings are read here because the optional export button at the end depends on
         ' them. Keep this before that check.
-        Dim b = Me.TryLoadSeltaDexSettingsFromFile(seltaDexSettings)
+        Dim settingsLoaded = Me.TryLoadSeltaDexSettingsFromFile(seltaDexSettings)
 
         ' A settings file that is missing or fails to load means manual import is off, so the
         ' extra export button is left out.
-        If Not b Then
+        If Not settingsLoaded Then
             _importManually = False
         Else
             _importManually = seltaDexSettings.loadManually
@@ -100,22 +100,20 @@ Partial Public Class ModelViewSeltaDex
         ' The parent button is disabled, but each menu item below is enabled on its own.
         _buttonVisualize.Enabled = False
 
-        ' The underscore here marks a local, not a field, so the item is reachable only through
-        ' the menu.
-        Dim _buttonVisualizeKgPerM2 = New RibbonMenuItem("Impact_kg_per_m2", "Environmental Impact / m2", False)
-        _buttonVisualizeKgPerM2.ToolTipText = "Environmental Impact / m2"
-        _buttonVisualizeKgPerM2.Enabled = True
-        _buttonVisualize.MenuItems.Add(_buttonVisualizeKgPerM2)
+        Dim buttonVisualizeKgPerM2 = New RibbonMenuItem("Impact_kg_per_m2", "Environmental Impact / m2", False)
+        buttonVisualizeKgPerM2.ToolTipText = "Environmental Impact / m2"
+        buttonVisualizeKgPerM2.Enabled = True
+        _buttonVisualize.MenuItems.Add(buttonVisualizeKgPerM2)
 
-        Dim _buttonVisualizeM3 = New RibbonMenuItem("Impact_m3", "Environmental Impact / m3", False)
-        _buttonVisualizeM3.ToolTipText = "Environmental Impact / m3"
-        _buttonVisualizeM3.Enabled = True
-        _buttonVisualize.MenuItems.Add(_buttonVisualizeM3)
+        Dim buttonVisualizeM3 = New RibbonMenuItem("Impact_m3", "Environmental Impact / m3", False)
+        buttonVisualizeM3.ToolTipText = "Environmental Impact / m3"
+        buttonVisualizeM3.Enabled = True
+        _buttonVisualize.MenuItems.Add(buttonVisualizeM3)
 
-        Dim _buttonVisualizePiece = New RibbonMenuItem("Impact_pcs", "Environmental Impact / pcs (length)", False)
-        _buttonVisualizePiece.ToolTipText = "Environmental Impact / pcs (length)"
-        _buttonVisualizePiece.Enabled = True
-        _buttonVisualize.MenuItems.Add(_buttonVisualizePiece)
+        Dim buttonVisualizePiece = New RibbonMenuItem("Impact_pcs", "Environmental Impact / pcs (length)", False)
+        buttonVisualizePiece.ToolTipText = "Environmental Impact / pcs (length)"
+        buttonVisualizePiece.Enabled = True
+        _buttonVisualize.MenuItems.Add(buttonVisualizePiece)
 
         group.Tools.Add(_buttonVisualize)
 

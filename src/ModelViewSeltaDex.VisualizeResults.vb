@@ -221,34 +221,34 @@ Partial Public Class ModelViewSeltaDex
         intervalMaxs(2) = maxResult
         intervalMaxs(3) = maxResult
 
-        Dim minValue As Double = 0
+        Dim previousValue As Double = 0
         ' With no group carrying the property the list is empty and this gives 0.
-        minValue = valueList.FirstOrDefault()
+        previousValue = valueList.FirstOrDefault()
 
         If usePercentages Then
             ' Cumulative thresholds at 33, 50, 80 and 100 percent of the total. Example: a
             ' total of 200 gives 66, 100, 160 and 200.
-            Dim intervals As Double() = {accumulatedValue * 0.33, accumulatedValue * 0.5, accumulatedValue * 0.8, accumulatedValue * 1.0}
-            Dim currentThreshold As Double = 0
+            Dim thresholds As Double() = {accumulatedValue * 0.33, accumulatedValue * 0.5, accumulatedValue * 0.8, accumulatedValue * 1.0}
+            Dim runningTotal As Double = 0
             intervalCount = 0
-            minValue = valueList.FirstOrDefault()
+            previousValue = valueList.FirstOrDefault()
             For Each value As Double In valueList
 
                 ' Every value but the empty marker is added to the running sum.
                 If value <> emptyValue Then
-                    currentThreshold = currentThreshold + value
+                    runningTotal = runningTotal + value
 
-                    If (currentThreshold > intervals(intervalCount)) Then
+                    If (runningTotal > thresholds(intervalCount)) Then
 
                         intervalMins(intervalCount) = value
-                        ' minValue holds the previous value, so the boundary falls between it
-                        ' and the value that crossed the threshold.
-                        intervalMaxs(intervalCount) = minValue
+                        ' The boundary falls between the previous value and the value that
+                        ' crossed the threshold.
+                        intervalMaxs(intervalCount) = previousValue
 
                         intervalCount = intervalCount + 1
                     End If
 
-                    minValue = value
+                    previousValue = value
                 End If
             Next
 
@@ -266,12 +266,12 @@ Partial Public Class ModelViewSeltaDex
                 If (counter > countPerGroup * intervalCount) Then
 
                     intervalMins(intervalCount - 1) = value
-                    intervalMaxs(intervalCount - 1) = minValue
+                    intervalMaxs(intervalCount - 1) = previousValue
 
                     intervalCount = intervalCount + 1
                 End If
 
-                minValue = value
+                previousValue = value
                 counter = counter + 1
             Next
 
@@ -305,7 +305,7 @@ Partial Public Class ModelViewSeltaDex
                     Continue For
                 End If
 
-                If (value IsNot Nothing AndAlso groupValue.Value <> Double.MinValue) Then
+                If (value IsNot Nothing AndAlso groupValue.Value <> emptyValue) Then
 
                     For i As Integer = 0 To intervalColors.Length - 1
 

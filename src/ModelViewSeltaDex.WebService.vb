@@ -38,12 +38,12 @@ Partial Public Class ModelViewSeltaDex
     ''' </summary>
     Private Function TryUploadToWebServiceDirect(settings As OneClickSettings, fileFullPath As String, fileFullPathResults As String, fileName As String, fileToken As String, ByRef returnValue As String) As Boolean
         Dim requestDataMain As NameValueCollection
-        Dim returnValue0 As Boolean
+        Dim added As Boolean
         ' The API addresses are set on every call, so each upload uses the addresses from the
         ' settings passed in.
         OptimiWebServiceAPI.ApiUrlBase = settings.postUrl
         OptimiWebServiceAPI.ApiUrlLogin = settings.loginUrl
-        returnValue0 = False
+        added = False
         requestDataMain = New NameValueCollection()
         Dim loginId = "UserLogin"
         requestDataMain.Add("FileToken", fileToken)
@@ -52,10 +52,10 @@ Partial Public Class ModelViewSeltaDex
         requestDataMain.Add("AggregateListName", "RevitModels")
         ' _loginResults is passed as it stands. Its content comes from the login, not from
         ' this method.
-        returnValue0 = OptimiWebServiceAPI.TryAddModel(requestDataMain, fileFullPath, fileName, "LoadBalancerAssemblyName", "LoadBalancerTypeName", _loginResults, _
+        added = OptimiWebServiceAPI.TryAddModel(requestDataMain, fileFullPath, fileName, "LoadBalancerAssemblyName", "LoadBalancerTypeName", _loginResults, _
                                                        settings, returnValue)
 
-        Return returnValue0
+        Return added
     End Function
     ''' <summary>
     ''' Uploads the model, then fetches the results file and imports it into the model. The flow
@@ -65,11 +65,11 @@ Partial Public Class ModelViewSeltaDex
         Dim trackProgress As Boolean
         Dim requestDataMain As NameValueCollection
         Dim loginId As String
-        Dim returnValue0 As Boolean
+        Dim added As Boolean
 
         OptimiWebServiceAPI.ApiUrlBase = settings.postUrl
         OptimiWebServiceAPI.ApiUrlLogin = settings.loginUrl
-        returnValue0 = False
+        added = False
         ' The caller decides about progress only when login is True. If trackProgressLogin is
         ' True, the Done call at the end also runs, even though this method never called
         ' Start.
@@ -100,9 +100,9 @@ Partial Public Class ModelViewSeltaDex
                 Datacubist.simplebim.Developer.Core.Application.Progress.Info = "Uploading model"
                 Datacubist.simplebim.Developer.Core.Application.Progress.Forward(20)
             End If
-            returnValue0 = OptimiWebServiceAPI.TryAddModel(requestDataMain, fileFullPath, fileName, "LoadBalancerAssemblyName", "LoadBalancerTypeName", _loginResults, _
+            added = OptimiWebServiceAPI.TryAddModel(requestDataMain, fileFullPath, fileName, "LoadBalancerAssemblyName", "LoadBalancerTypeName", _loginResults, _
                                                            settings, returnValue)
-            If returnValue0 Then
+            If added Then
 
                 Dim returnCode As Integer
                 Dim resultsStatus As Boolean
@@ -139,28 +139,28 @@ Partial Public Class ModelViewSeltaDex
 
         ' The return value reflects only the upload. A failed results download still returns
         ' True when TryAddModel succeeded.
-        Return returnValue0
+        Return added
     End Function
     ''' <summary>
     ''' When create is False this returns False even if the folder exists. Otherwise it returns
     ''' True for an existing folder, and for a new folder only if it exists after creation. A
     ''' failed CreateDirectory throws rather than returning False.
     ''' </summary>
-    Private Function CreateFolderIfMissing(Path As String, create As Boolean) As Boolean
+    Private Function CreateFolderIfMissing(folderPath As String, create As Boolean) As Boolean
         If Not create Then
             Return False
         End If
-        Dim folder = New DirectoryInfo(Path)
+        Dim folder = New DirectoryInfo(folderPath)
         If Not folder.Exists Then
-            Directory.CreateDirectory(Path)
+            Directory.CreateDirectory(folderPath)
         Else
             Return True
         End If
-        folder = New DirectoryInfo(Path)
+        folder = New DirectoryInfo(folderPath)
         Return folder.Exists
     End Function
 
-    Private Sub GotoToWebSite()
+    Private Sub GoToWebSite()
         Dim settings As OneClickSettings
         ' All required settings must load, not only helpUrl. Any missing value shows the "Help
         ' url" error.
@@ -375,11 +375,11 @@ Partial Public Class ModelViewSeltaDex
     Private Function GetTemplateVersion() As Integer
         For Each item In TemplateEngine.Templates
             If (item.Value.Identifier = "IFC2x3") Then
-                Dim templateInfoTempMyVersion As Integer
-                If Not Integer.TryParse(item.Value.Version, templateInfoTempMyVersion) Then
+                Dim version As Integer
+                If Not Integer.TryParse(item.Value.Version, version) Then
                     Return -1
                 End If
-                Return templateInfoTempMyVersion
+                Return version
             End If
         Next
         Return -2
