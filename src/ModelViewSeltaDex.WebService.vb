@@ -106,13 +106,8 @@ Partial Public Class ModelViewSeltaDex
 
                 Dim returnCode As Integer
                 Dim resultsStatus As Boolean
-                Dim taskGuid As Guid
-                Dim commitUrl As String
                 resultsStatus = False
                 returnCode = Integer.MinValue
-                commitUrl = String.Empty
-                taskGuid = Guid.NewGuid()
-                commitUrl = String.Format("{0}", taskGuid)
                 If trackProgress Then
                     Datacubist.simplebim.Developer.Core.Application.Progress.Forward(10)
                     Datacubist.simplebim.Developer.Core.Application.Progress.Info = "Receiving results"

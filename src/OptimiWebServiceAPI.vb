@@ -76,9 +76,6 @@ Friend Class OptimiWebServiceAPI
     ''' </summary>
     Public Shared Function TryLogin(ByRef loginResult As LoginResult, ByVal userName As String, ByVal password As String, ByVal settings As OneClickSettings) As Boolean
 
-        Dim requestContent As String = String.Empty
-        Dim errorMessage As String = String.Empty
-        Dim errorTitle As String = String.Empty
         ' Error link shown in the dialog; replaced below only for 403 and 402 responses.
         Dim url As String = settings.errorUrl
 
@@ -394,8 +391,6 @@ Friend Class OptimiWebServiceAPI
         Dim resultsFetched As Boolean = False
         Dim response As HttpWebResponse = Nothing
         responseCode = Integer.MinValue
-
-        Dim errorMessage As String = String.Empty
 
         Dim request As HttpWebRequest = Nothing
 
